@@ -1,0 +1,82 @@
+using System;
+using System.Buffers;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading.Tasks;
+using Microsoft.IO;
+using System.Runtime.CompilerServices;
+
+namespace WelsaLio.Extensions;
+
+public static class UdpExtensions
+{
+    private static void CopyTo(StringBuilder sb, byte[] bytes, int count, Encoding encoding)
+    {
+        var span = bytes.AsSpan(0, count);
+        var wholeSpan = span;
+        foreach (var chunk in sb.GetChunks())
+        {
+            var span2 = chunk.Span;
+            var len = encoding.GetBytes(span2, wholeSpan);
+            wholeSpan = wholeSpan[len..];
+        }
+    }
+    
+    private static int SendCore(UdpClient client, StringBuilder message, Encoding encoding)
+    {
+        ArgumentNullException.ThrowIfNull(client);
+        ArgumentNullException.ThrowIfNull(message);
+        ArgumentNullException.ThrowIfNull(encoding);
+
+        var byteCount = 0;
+        foreach (var mk in message.GetChunks())
+        {
+            byteCount += encoding.GetByteCount(mk.Span);
+        }
+        var bytes = ArrayPool<byte>.Shared.Rent(byteCount);
+        try
+        {
+            CopyTo(message, bytes, byteCount, encoding);
+            return client.Send(bytes, byteCount);
+        }
+        finally
+        {
+            ArrayPool<byte>.Shared.Return(bytes, false);
+        }
+    }
+
+    private static async Task<int> SendCoreAsync(UdpClient client, StringBuilder message, Encoding encoding)
+    {
+        ArgumentNullException.ThrowIfNull(client);
+        ArgumentNullException.ThrowIfNull(message);
+        ArgumentNullException.ThrowIfNull(encoding);
+
+        var byteCount = 0;
+        foreach (var mk in message.GetChunks())
+        {
+            byteCount += encoding.GetByteCount(mk.Span);
+        }
+        var bytes = ArrayPool<byte>.Shared.Rent(byteCount);
+        try
+        {
+            CopyTo(message, bytes, byteCount, encoding);
+            return await client.SendAsync(bytes, byteCount).ConfigureAwait(false);
+        }
+        finally
+        {
+            ArrayPool<byte>.Shared.Return(bytes, false);
+        }
+    }
+
+    public static void Send(this UdpClient client, StringBuilder message)
+        => Send(client, message, Encoding.UTF8);
+
+    public static int Send(this UdpClient client, StringBuilder message, Encoding encoding)
+        => SendCore(client, message, encoding);
+
+    public static Task<int> SendAsync(this UdpClient client, StringBuilder message)
+        => SendAsync(client, message, Encoding.UTF8);
+
+    public static Task<int> SendAsync(this UdpClient client, StringBuilder message, Encoding encoding)
+        => SendCoreAsync(client, message, encoding);
+}
