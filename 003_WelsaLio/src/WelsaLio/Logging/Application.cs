@@ -73,6 +73,7 @@ namespace WelsaLio.Logging
         {
             var oldConfig = _baseConfiguration;
             var newConfig = oldConfig;
+            if (OperatingSystem.IsWindows())
             using (RegistryKey registryBase = RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, RegistryView.Registry64))
             using (RegistryKey registryKey = registryBase.OpenSubKey(@"SOFTWARE\WeldaRix\" + Name))
             {
