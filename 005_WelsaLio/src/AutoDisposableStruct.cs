@@ -1,5 +1,5 @@
 using System;
-using Microsoft.Toolkit.HighPerformance;
+using CommunityToolkit.HighPerformance;
 
 namespace WelsaLio
 {

@@ -10,6 +10,7 @@ using WelsaLio._Error;
 
 namespace WelsaLio._File
 {
+    [Microsoft.VisualBasic.CompilerServices.StandardModule]
     public static class modFile
     {
         /// <summary>
