@@ -6,7 +6,7 @@ Imports WelsaLio.Logging
 ''' Base for a connection wrapper. Every public operation goes through ExecuteOperation, so derived
 ''' classes decide in RunAsync where the work runs.
 ''' </summary>
-Friend MustInherit Class DatabaseBase
+Friend MustInherit Class DatabaseDriver
     Implements IDisposable
 
     Private ReadOnly _logger As ILogger
@@ -21,23 +21,23 @@ Friend MustInherit Class DatabaseBase
 
     Private _lastActivity As Date
 
-    Friend Function ExecuteOperation(Of T)(command As CommandBase(Of T)) As T
+    Friend Function ExecuteOperation(Of T)(command As DeferredValue(Of T)) As T
         ' Blocks the caller until RunAsync finishes. CancellationToken.None is passed, so the work
         ' cannot be cancelled from here.
-        Return WelsaLio.Threading.ThreadHelper.RunTaskSynchronously(Of Func(Of T), System.Threading.CancellationToken, T)(AddressOf RunAsync, command.GetWork(), System.Threading.CancellationToken.None)
+        Return WelsaLio.Threading.ThreadHelper.RunTaskSynchronously(Of Func(Of T), System.Threading.CancellationToken, T)(AddressOf RunAsync, command.GetFactory(), System.Threading.CancellationToken.None)
     End Function
 
     Protected MustOverride Function RunAsync(Of T)(work As Func(Of T), token As System.Threading.CancellationToken) As Task(Of T)
 
     Friend MustOverride Function GetConnection() As DbConnection
-    Friend MustOverride Sub KeepAlive()
+    Friend MustOverride Sub OpenConnection()
 
     ''' <summary>
     ''' Keeps the connection alive first, then stamps the time in UTC, so GetLastActivity must be
     ''' compared with UTC times.
     ''' </summary>
     Public Sub Touch()
-        KeepAlive()
+        OpenConnection()
         SetLastActivity(Date.UtcNow)
     End Sub
 
@@ -46,7 +46,7 @@ Friend MustInherit Class DatabaseBase
         Dim result As Integer = ExecuteOperation(command)
         ' The id is read only after ExecuteOperation returns, because the command sets it while it
         ' runs.
-        lastId = command.GetLastInsertId
+        lastId = command.GetLastInsertedId
 
         Return result
     End Function

@@ -38,7 +38,7 @@ Friend MustInherit Class DatabaseDefinition
 #End Region
 
 #Region " Private Methods "
-    Private Sub _CloseConnections(ByVal _Manager As TableConnectionManager)
+    Private Sub _CloseConnections(ByVal _Manager As DatabaseDriver)
         _Manager.DisposeAndForget()
     End Sub
 
@@ -59,7 +59,7 @@ Friend MustInherit Class DatabaseDefinition
 #End Region
 
 #Region " Protected Subs "
-    Protected Function GetDriver() As TableConnectionManager
+    Protected Function GetDriver() As DatabaseDriver
         Return Me._ConnectionManager
     End Function
 #End Region
@@ -104,7 +104,7 @@ Friend MustInherit Class DatabaseDefinition
     Public ReadOnly Property _DB_ElapsedMilliseconds As Long Implements IDatabaseDefinition._DB_ElapsedMilliseconds
 
         Get
-            Dim _Open_DatabaseConnection As TableConnectionManager = GetDriver()
+            Dim _Open_DatabaseConnection As DatabaseDriver = GetDriver()
             If _Open_DatabaseConnection Is Nothing Then
                 Return 0
             End If
@@ -168,7 +168,7 @@ Friend MustInherit Class DatabaseDefinition
                                        ByRef OutChangesCount As Long) As Long _
                                        Implements IDatabaseDefinition._DB_CommandExecute
 
-        Dim _Open_DatabaseConnection As TableConnectionManager = Me.GetDriver()
+        Dim _Open_DatabaseConnection As DatabaseDriver = Me.GetDriver()
 
         If _Open_DatabaseConnection Is Nothing Then Return 0
 
@@ -177,8 +177,8 @@ Friend MustInherit Class DatabaseDefinition
 
         ' VB lambdas cannot assign a ByRef parameter, so the tuple carries both the return value
         ' and the output count out of the lambda.
-        If Me.TryInvoke(Of TableConnectionManager, String, Tuple(Of Int32, Long))(
-                Function(_Manager As TableConnectionManager, _Text As String)
+        If Me.TryInvoke(Of DatabaseDriver, String, Tuple(Of Int32, Long))(
+                Function(_Manager As DatabaseDriver, _Text As String)
                     Dim _Output As Long
                     Return New Tuple(Of Int32, Long)(_Manager.ExecuteWithOutput(_Text, _Output), _Output)
                 End Function,
@@ -294,13 +294,13 @@ Friend MustInherit Class DatabaseDefinition
         Implements _
             IDatabaseDefinition._TBL_Open
 
-        Dim _Connection_Manager As TableConnectionManager = Me.GetDriver()
+        Dim _Connection_Manager As DatabaseDriver = Me.GetDriver()
         If _Connection_Manager Is Nothing Then Return False
 
         Dim _Connection As QueryResult
 
-        If Me.TryInvoke(Of TableConnectionManager, String, QueryResult)(
-                Function(_Manager As TableConnectionManager, _Name As String) _Manager.LoadTable(_Name),
+        If Me.TryInvoke(Of DatabaseDriver, String, QueryResult)(
+                Function(_Manager As DatabaseDriver, _Name As String) _Manager.LoadTable(_Name),
                 _Connection_Manager,
                 TableName,
                 _Connection) Then
@@ -364,7 +364,7 @@ Friend MustInherit Class DatabaseDefinition
 
 #Region " Private fields "
     ' Database
-    Private ReadOnly _ConnectionManager As TableConnectionManager
+    Private ReadOnly _ConnectionManager As DatabaseDriver
 
     ''' <summary>
     ''' The list position is the table index, and entries may be Nothing for indexes that were never

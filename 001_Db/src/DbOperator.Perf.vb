@@ -172,4 +172,11 @@ Friend NotInheritable Class DbCounters
             PerformanceCounter =
                 TryCreatePerformanceCounter(Counter_MainThreadQueryTime &
                                             CounterBaseSuffix)
+
+    ' Category and counter names. A counter's base counter is named after it plus CounterBaseSuffix.
+    Private Const DatabaseCategoryName As String = "WelsaLio.Db"
+    Private Const Counter_ActiveTransactions As String = "Active transactions"
+    Private Const Counter_TotalQuery As String = "Query time"
+    Private Const Counter_MainThreadQueryTime As String = "Main thread query time"
+    Private Const CounterBaseSuffix As String = "Base"
 End Class

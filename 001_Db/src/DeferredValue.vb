@@ -10,12 +10,12 @@ Friend MustInherit Class DeferredValue(Of T) : Implements IDisposable
 	''' <summary>創建值的委托。</summary>
 	Private ReadOnly _factory As Func(Of T)
 
-	Private ReadOnly _session As DatabaseSession
+	Private ReadOnly _session As DatabaseDriver
 
 	Private ReadOnly _key As String
 
 
-	Public Sub New(session As DatabaseSession, key As String)
+	Public Sub New(session As DatabaseDriver, key As String)
 
 		' The factory goes through CreateValue, so an exception from Create is recorded in
 		' _Exception and then rethrown to whoever calls the factory.
@@ -42,7 +42,7 @@ Friend MustInherit Class DeferredValue(Of T) : Implements IDisposable
 		Return _factory
 	End Function
 
-	Public Function GetSession() As DatabaseSession
+	Public Function GetSession() As DatabaseDriver
 		Return _session
 	End Function
 

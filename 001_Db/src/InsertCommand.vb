@@ -3,21 +3,21 @@ Imports MySql.Data.MySqlClient
 
 Friend NotInheritable Class InsertCommand
 
-    Inherits CommandBase(Of Integer)
+    Inherits DeferredValue(Of Integer)
 
     Private ReadOnly transaction As DbTransaction
 
-    Public Sub New(ByVal database As Database,
+    Public Sub New(ByVal database As DatabaseDriver,
                    ByVal commandText As String,
                    ByVal transaction As DbTransaction)
         MyBase.New(database, commandText)
         Me.transaction = transaction
     End Sub
 
-    Protected Overrides Function Execute() As Integer
-        Using command = GetDatabase() _
+    Protected Overrides Function Create() As Integer
+        Using command = GetSession() _
             .GetProvider() _
-            .CreateCommand(GetCommandText(), GetDatabase().GetConnection(), transaction)
+            .CreateCommand(GetKey(), GetSession().GetConnection(), transaction)
 
             ' Zero removes the command time limit, so a long insert is not cut off.
             command.CommandTimeout = 0

@@ -2,7 +2,7 @@ Imports WelsaLio.Db
 Imports MySql.Data.Types
 
 Friend NotInheritable Class MySqlDatabaseProvider
-	Inherits DatabaseBase
+	Inherits DatabaseDefinition
 
 	Public Sub New(ByRef cs As S_Connection)
 		MyBase.New(NoNullConnectionString(cs))
@@ -79,14 +79,14 @@ Friend NotInheritable Class MySqlDatabaseProvider
 	End Sub
 
 	Public Overrides Function _DB_ScriptExecute(ByVal script As String) As Long
-		Dim c = _SafeConnection()
+		Dim c = GetDriver()
 		If c Is Nothing Then Return 0
 		Dim r As Integer
 		' Returns r only when TryInvoke succeeds, and 0 on failure or when there is no connection.
-		Return If(TryInvoke(Of DatabaseSession, String, Integer)(
-			Function(session As DatabaseSession, text As String)
-				Dim op = New ScriptExecutionOperation(session, text)
-				Return session.Execute(Of Integer)(op)
+		Return If(TryInvoke(Of DatabaseDriver, String, Integer)(
+			Function(session As DatabaseDriver, text As String)
+				Dim op = New ScriptCommand(session, text)
+				Return session.ExecuteOperation(op)
 			End Function, c, script, r), r, 0)
 	End Function
 
@@ -102,12 +102,12 @@ Friend NotInheritable Class MySqlDatabaseProvider
 	End Function
 
 	Public Overrides Function _TBL_FieldList(ByVal table As String) As S_DBField()
-		Dim c = _SafeConnection()
+		Dim c = GetDriver()
 		If c Is Nothing Then Return Nothing
 		Dim p As QueryResult
 		Dim r As List(Of S_DBField)
-		If Not TryInvoke(Of DatabaseSession, String, QueryResult)(
-			Function(session As DatabaseSession, sql As String) session.Query(sql),
+		If Not TryInvoke(Of DatabaseDriver, String, QueryResult)(
+			Function(session As DatabaseDriver, sql As String) session.LoadTable(sql),
 			c, "show full fields from " & table, p) Then Return Nothing
 		r = New List(Of S_DBField)
 		' A missing data set returns Nothing, like a failed query. A table with no rows returns an
@@ -129,11 +129,11 @@ Friend NotInheritable Class MySqlDatabaseProvider
 		Return r.ToArray
 	End Function
 
-	Private Shared Function NoNullConnectionString(ByVal cs As S_Connection) As MySqlConnectionSettings
+	Private Shared Function NoNullConnectionString(ByVal cs As S_Connection) As MySqlProvider
 		' Zero or negative values fall back to port 3306 and a 3-second timeout.
 		If cs.Port <= 0 Then cs.Port = 3306
 		If cs.TimeOut <= 0 Then cs.TimeOut = 3
-		Return New MySqlConnectionSettings(cs)
+		Return New MySqlProvider(cs)
 	End Function
 
 End Class

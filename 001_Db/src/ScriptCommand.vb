@@ -1,7 +1,7 @@
 Imports MySql.Data.MySqlClient
 
 Friend NotInheritable Class ScriptCommand
-    Inherits CommandBase(Of Integer)
+    Inherits DeferredValue(Of Integer)
 
     ''' <summary>
     ''' This completion is only ever set once, by whichever handler fires first.
@@ -12,9 +12,9 @@ Friend NotInheritable Class ScriptCommand
         MyBase.New(driver, sql)
     End Sub
 
-    Protected Overrides Function Execute() As Integer
+    Protected Overrides Function Create() As Integer
         Dim completionTask As Task(Of Integer) = _completion.Task
-        Dim script As New MySqlScript(DirectCast(GetDriver().GetConnection(), MySqlConnection), GetSql())
+        Dim script As New MySqlScript(DirectCast(GetSession().GetConnection(), MySqlConnection), GetKey())
         AddHandler script.ScriptCompleted, AddressOf OnScriptCompleted
         AddHandler script.Error, AddressOf OnScriptError
         Dim count As Integer = script.Execute()

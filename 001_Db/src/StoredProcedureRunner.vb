@@ -7,7 +7,7 @@ Imports MySql.Data.MySqlClient
 Imports WelsaLio.Db
 
 Friend NotInheritable Class StoredProcedureRunner
-    Inherits CommandBase(Of Boolean)
+    Inherits DeferredValue(Of Boolean)
     Private ReadOnly _procedures As List(Of S_StoredProcedure)
 
     Public Sub New(ByVal driver As DatabaseDriver,
@@ -17,9 +17,9 @@ Friend NotInheritable Class StoredProcedureRunner
         _procedures = procedures
     End Sub
 
-    Protected Overrides Function Execute() As Boolean
-        Using oCmd As DbCommand = GetDriver().GetProvider().CreateCommand(
-            GetSql(), GetDriver().GetConnection(), Nothing)
+    Protected Overrides Function Create() As Boolean
+        Using oCmd As DbCommand = GetSession().GetProvider().CreateCommand(
+            GetKey(), GetSession().GetConnection(), Nothing)
 
             ' A timeout of 0 lets the procedure run without a time limit.
             oCmd.CommandTimeout = 0
@@ -30,7 +30,7 @@ Friend NotInheritable Class StoredProcedureRunner
             ' loop below.
             For c = 0 To _procedures.Count - 1
                 sp = _procedures(c)
-                dbp = GetDriver().GetProvider().CreateParameter(sp)
+                dbp = GetSession().GetProvider().CreateParameter(sp)
                 dbp.Direction = sp.Direction
                 oCmd.Parameters.Add(dbp)
             Next c

@@ -6,7 +6,7 @@ Imports WelsaLio.Db.Etw
 ''' in place, Update writes edited rows back.
 ''' </summary>
 Friend NotInheritable Class TableCommand
-    Inherits CommandBase(Of Integer)
+    Inherits DeferredValue(Of Integer)
 
     Friend Enum TableAction
         Load
@@ -19,7 +19,7 @@ Friend NotInheritable Class TableCommand
     Private ReadOnly _transaction As DbTransaction
     Private _table As QueryResult
 
-    Public Sub New(owner As DatabaseBase, sql As String, transaction As DbTransaction)
+    Public Sub New(owner As DatabaseDriver, sql As String, transaction As DbTransaction)
         MyBase.New(owner, sql)
 
         SetTable(Nothing)
@@ -31,7 +31,7 @@ Friend NotInheritable Class TableCommand
         _transaction = transaction
     End Sub
 
-    Public Sub New(owner As DatabaseBase, table As QueryResult, action As TableAction, transaction As DbTransaction)
+    Public Sub New(owner As DatabaseDriver, table As QueryResult, action As TableAction, transaction As DbTransaction)
         MyBase.New(owner, table.GetSql)
 
         If table Is Nothing Then
@@ -81,7 +81,7 @@ Friend NotInheritable Class TableCommand
 
     Private Function LoadTable() As Integer
         Dim eventSource As DbEventSource = DbEventSource.Log
-        eventSource.OpenTableStart(GetCommandText)
+        eventSource.OpenTableStart(GetKey)
         Try
             Using adapter As DbDataAdapter = CreateAdapter()
                 ' Constraints are off so result rows that break keys or nullability in the
@@ -90,17 +90,17 @@ Friend NotInheritable Class TableCommand
 
                 adapter.Fill(ds)
 
-                SetTable(New QueryResult(GetCommandText, ds, GetOwner, _syncContext))
+                SetTable(New QueryResult(GetKey, ds, GetSession, _syncContext))
 
                 ' Counts result tables, not rows: a batch of two SELECTs gives 2.
                 Return ds.Tables.Count
             End Using
         Catch ex As Exception
-            eventSource.OpenTableError(GetCommandText, ex)
+            eventSource.OpenTableError(GetKey, ex)
             Throw
         Finally
             ' End is logged on success and on failure alike.
-            eventSource.OpenTableEnd(GetCommandText)
+            eventSource.OpenTableEnd(GetKey)
         End Try
     End Function
 
@@ -108,7 +108,7 @@ Friend NotInheritable Class TableCommand
     Private Function CreateAdapter() As DbDataAdapter
         Dim adapter As DbDataAdapter
 
-        adapter = GetOwner.GetProvider.CreateDataAdapter(GetCommandText, GetOwner.GetConnection)
+        adapter = GetSession.GetProvider.CreateDataAdapter(GetKey, GetSession.GetConnection)
         If adapter.SelectCommand IsNot Nothing Then
             ' 0 disables the client-side timeout, so long queries never time out here.
             adapter.SelectCommand.CommandTimeout = 0
@@ -136,7 +136,7 @@ Friend NotInheritable Class TableCommand
 
         Using adapter As DbDataAdapter = CreateAdapter()
 
-            Using builder As DbCommandBuilder = GetOwner.GetProvider.CreateCommandBuilder(adapter)
+            Using builder As DbCommandBuilder = GetSession.GetProvider.CreateCommandBuilder(adapter)
 
                 ' The builder derives the UPDATE from the select's schema, which needs a primary
                 ' key or unique column in the result.
@@ -157,7 +157,7 @@ Friend NotInheritable Class TableCommand
     End Function
 
 
-    Protected Overrides Function Execute() As Integer
+    Protected Overrides Function Create() As Integer
 
         If _action = TableAction.Update Then
             Return UpdateTable()

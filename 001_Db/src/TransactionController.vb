@@ -3,28 +3,34 @@ Imports WelsaLio.Extensions
 
 Partial Friend NotInheritable Class TransactionController
 
-    Inherits CommandBase(Of DbTransaction)
+    Inherits DeferredValue(Of DbTransaction)
 
-    Private ReadOnly action As TransactionAction
+    Friend Enum TransactionMode
+        Begin
+        Commit
+        Rollback
+    End Enum
+
+    Private ReadOnly action As TransactionMode
     Private ReadOnly transaction As DbTransaction
 
     ''' <summary>
     ''' Begin only: Execute returns a new transaction on the database connection, which the caller
     ''' later passes back to commit or roll back.
     ''' </summary>
-    Public Sub New(ByVal database As Database)
+    Public Sub New(ByVal database As DatabaseDriver)
         MyBase.New(database, String.Empty)
 
         If TypeOf database IsNot MySqlDatabase _
             Then Throw New NotSupportedException(ErrorMessages.GetMessage(1033733949))
 
-        action = TransactionAction.Begin
+        action = TransactionMode.Begin
         transaction = Nothing
     End Sub
 
-    Public Sub New(ByVal database As Database,
+    Public Sub New(ByVal database As DatabaseDriver,
                    ByVal transaction As DbTransaction,
-                   ByVal action As TransactionAction)
+                   ByVal action As TransactionMode)
         MyBase.New(database, String.Empty)
 
         If TypeOf database IsNot MySqlDatabase _
@@ -36,7 +42,7 @@ Partial Friend NotInheritable Class TransactionController
     End Sub
 
     Private Function BeginTransaction() As DbTransaction
-        Return GetDatabase() _
+        Return GetSession() _
             .GetConnection() _
             .BeginTransaction()
     End Function
@@ -51,13 +57,13 @@ Partial Friend NotInheritable Class TransactionController
         transaction.DisposeAndForget()
     End Sub
 
-    Protected Overrides Function Execute() As DbTransaction
+    Protected Overrides Function Create() As DbTransaction
         ' Any action other than Begin or Commit rolls back; commit and rollback dispose the
         ' transaction and return Nothing, so it cannot be reused.
         Select Case action
-            Case TransactionAction.Begin
+            Case TransactionMode.Begin
                 Return BeginTransaction()
-            Case TransactionAction.Commit
+            Case TransactionMode.Commit
                 CommitTransaction()
             Case Else
                 RollbackTransaction()

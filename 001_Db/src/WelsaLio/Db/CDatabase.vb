@@ -55,7 +55,7 @@ Public MustInherit Class CDatabase
 
   Private ReadOnly mCloseAction As Action
 
-  Private ReadOnly mQueryMonitor As QueryMonitor
+  Private ReadOnly mQueryMonitor As DbCounters
 
   Private ReadOnly mInvalidHandle As Integer = -1
 
@@ -110,7 +110,7 @@ Public MustInherit Class CDatabase
     Me.mTaskFactory = New TaskFactory(CancellationToken.None, TaskCreationOptions.None, TaskContinuationOptions.None, _operationScheduler)
     Me.mOpenFunction = New Func(Of Object, Boolean)(AddressOf _Open)
     Me.mCloseAction = New Action(AddressOf _Close)
-    Me.mQueryMonitor = New QueryMonitor()
+    Me.mQueryMonitor = New DbCounters()
   End Sub
 
   Protected MustOverride Function CreateDbInstance() As CDatabase
@@ -208,10 +208,10 @@ Public MustInherit Class CDatabase
       Dim current As S_Connection
       If dbType = EnumType.MySql Then
         current = Me._DB_Connection
-        definition = New ServerDefinition(current)
+        definition = New MySqlDatabaseProvider(current)
       ElseIf dbType = EnumType.Text Then
         current = Me._DB_Connection
-        definition = New TextDefinition(current)
+        definition = New OleDbDatabaseDefinition(current)
       Else
         ' Types other than MySQL and Text need a definition type registered in AvailableProviders,
         ' built with the connection as its only constructor argument. An unregistered type throws
@@ -1668,7 +1668,7 @@ Public MustInherit Class CDatabase
 
     Private Function TryAllocateHandle(<Out> ByRef handle As Integer) As Boolean
       handle = Morpher.IncrementMod(CDatabase._lastActiveDefinitionInstance, Integer.MaxValue)
-      mOwner.mQueryMonitor.TrackTable(True)
+      mOwner.mQueryMonitor.AdjustActive(True)
       Return True
     End Function
 
@@ -1683,7 +1683,7 @@ Public MustInherit Class CDatabase
     End Sub
 
     Private Sub ResetMonitor()
-      mOwner.mQueryMonitor.Reset()
+      mOwner.mQueryMonitor.ResetActive()
     End Sub
 
     Public Function TryOpen(command As String, <Out> ByRef handle As Integer) As Boolean
@@ -1708,7 +1708,7 @@ Public MustInherit Class CDatabase
       If bRes Then
         watch.Stop()
         ' Open time is recorded only for successful opens.
-        mOwner.mQueryMonitor.RecordOpenTime(watch.Elapsed, SynchronizationContext.Current)
+        mOwner.mQueryMonitor.RecordElapsed(watch.Elapsed, SynchronizationContext.Current)
       End If
 
       Return bRes
@@ -1729,7 +1729,7 @@ Public MustInherit Class CDatabase
       If Not mTables.TryRemove(handle, info) Then
         Return
       End If
-      mOwner.mQueryMonitor.TrackTable(False)
+      mOwner.mQueryMonitor.AdjustActive(False)
       ReleaseInnerHandle(info.GetInnerHandle())
     End Sub
 
