@@ -381,7 +381,7 @@ Public Class CDriverSql
 #Region " Command "
 
     '''<exception cref="Exception">Critic CATCH</exception>
-    Public Function _DB_CommandOpen(Command As String) As DbCommand
+    Public Function _DB_CommandOpen(Command As String) As DbCommand Implements IDatabaseDefinition._DB_CommandOpen
         Dim sqlCommand As SqlCommand = Nothing
 
         Try
@@ -399,7 +399,7 @@ Public Class CDriverSql
     End Function
 
     '''<exception cref="Exception">Critic CATCH</exception>
-    Public Function _DB_CommandExecute(Value As String, ByRef LastInsertedId As Int64) As Long
+    Public Function _DB_CommandExecute(Value As String, ByRef LastInsertedId As Int64) As Long Implements IDatabaseDefinition._DB_CommandExecute
         Dim iResult As Long
         Dim sqlCommand As SqlCommand = Nothing
 
@@ -767,7 +767,7 @@ Public Class CDriverSql
             ' Rows are cleared first so the fill replaces the data instead of adding to it.
             DRIVER._tables(iIndex).TBL_DataSet.Clear()
 
-            Threading.Thread.Sleep(5)
+            System.Threading.Thread.Sleep(5)
 
             _TBL_Adapter(iIndex).Fill(DRIVER._tables(iIndex).TBL_DataSet)
 
@@ -882,7 +882,7 @@ Public Class CDriverSql
 #Region " Command builder "
 
     '''<exception cref="Exception">Critic CATCH</exception>
-    Public Function _TBL_CommandBuilderOpen(iIndex As Integer, bAddID As Boolean) As DbCommandBuilder
+    Public Function _TBL_CommandBuilderOpen(iIndex As Integer, bAddID As Boolean) As DbCommandBuilder Implements IDatabaseDefinition._TBL_CommandBuilderOpen
         Dim sqlCommand As SqlCommandBuilder = Nothing
 
         Try
@@ -901,7 +901,7 @@ Public Class CDriverSql
 #Region " Conversion "
 
     '''<exception cref="Exception">Critic CATCH</exception>
-    Public Function _Conv_DateTimeToObject(dData As Date) As Object
+    Public Function _Conv_DateTimeToObject(dData As Date) As Object Implements IDatabaseDefinition._Conv_DateTimeToObject
         ' Only dates after year 1800 pass through as dates; Date.MinValue and any earlier date
         ' give the integer 0. For example, 1799-12-31 gives 0 and 1801-01-01 gives the date.
         Dim oResult As Object = 0
@@ -920,7 +920,7 @@ Public Class CDriverSql
     End Function
 
     '''<exception cref="Exception">Critic CATCH</exception>
-    Public Function _Conv_IfToStr(Condition As String, [Then] As String, [Else] As String) As String
+    Public Function _Conv_IfToStr(Condition As String, [Then] As String, [Else] As String) As String Implements IDatabaseDefinition._Conv_IfToStr
         Dim strResult As String
 
         Try

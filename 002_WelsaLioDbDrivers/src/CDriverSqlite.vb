@@ -747,7 +747,7 @@ Public Class CDriverSqlite
         Return _ret
     End Function
 
-    Public Function _Conv_DateTimeToObject(ByVal dData As DateTime) As Object
+    Public Function _Conv_DateTimeToObject(ByVal dData As DateTime) As Object Implements IDatabaseDefinition._Conv_DateTimeToObject
         Dim _ret As Object = 0
         Try
             ' MinValue and any year up to 1800 map to 0. For example, 1799-12-31 gives 0, while
