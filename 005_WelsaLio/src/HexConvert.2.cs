@@ -54,7 +54,7 @@ namespace WelsaLio
             }
             else
             {
-                return ToHexStringFast(s);
+                return Convert.ToHexString(s);
             }
         }
 

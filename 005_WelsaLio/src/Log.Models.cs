@@ -39,8 +39,3 @@ internal readonly struct LogMessageModel
     }
 }
 
-/// <summary>
-/// Returns a reference to the item itself, so callers can modify a struct element in place without
-/// copying it.
-/// </summary>
-public delegate ref T GetItemRefDelegate<T>(int index) where T : struct;

@@ -3,7 +3,7 @@ using System.Text;
 
 namespace WelsaLio;
 
-public static class Strings
+public static partial class Strings
 {
     [Flags]
     private enum TrimSides : byte

@@ -9,7 +9,6 @@ using System.Text;
 using System.Text.Encodings.Web;
 using System.Xml;
 using WelsaLio.Streams;
-using Image = System.Drawing.Image;
 
 namespace WelsaLio.Extensions;
 

@@ -240,7 +240,7 @@ namespace WelsaLio.Extensions
                 writer.WriteStartElement(elementName);
                 // WriteRaw skips escaping; this is acceptable because the formatted date is not
                 // expected to contain markup characters.
-                writer.WriteRaw(datetimeString.Array!, 0, length);
+                writer.WriteRaw(datetimeString.GetInternalArray(), 0, length);
                 writer.WriteEndElement();
             }
             return writer;
@@ -271,7 +271,7 @@ namespace WelsaLio.Extensions
             value.TryFormat(span, out var charsWritten);
 
             writer.WriteStartElement(elementName);
-            writer.WriteRaw(stringBuffer.Array!, 0, charsWritten);
+            writer.WriteRaw(stringBuffer.GetInternalArray(), 0, charsWritten);
             writer.WriteEndElement();
 
             return writer;
@@ -288,7 +288,7 @@ namespace WelsaLio.Extensions
 
             using (datetimeString)
             {
-                writer.WriteRaw(datetimeString.Array!, 0, length);
+                writer.WriteRaw(datetimeString.GetInternalArray(), 0, length);
             }
             return writer;
         }

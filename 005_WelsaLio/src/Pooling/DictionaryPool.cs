@@ -11,7 +11,7 @@ public static class DictionaryPool<TKey, TValue>
 
     static DictionaryPool()
     {
-        var pooledObjectPolicy = new DictionaryPooledObjectPolicy<TKey, TValue>();
+        var pooledObjectPolicy = new OverflowDictionaryPooledObjectPolicy<TKey, TValue>();
         dictionaryPool = Pools.ObjectPoolProvider.Create(pooledObjectPolicy);
     }
 

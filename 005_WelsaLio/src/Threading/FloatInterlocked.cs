@@ -42,7 +42,7 @@ namespace WelsaLio.Threading
         {
             // Returns the value actually stored, e.g. field 1.5 plus 2 yields 3.5, even when other
             // threads race.
-            return Morpher.Morph(ref field, addendum, Comparison).Updated;
+            return Morpher.Morph(ref field, addendum, Comparison);
         }
 
         /// <summary>
@@ -53,7 +53,7 @@ namespace WelsaLio.Threading
         {
             // Only Morph's result is returned; the value read here is discarded.
             float _ = Volatile.Read(in field),
-                  comparand = Morpher.Morph(ref field, float2, Maximum).Updated;
+                  comparand = Morpher.Morph(ref field, float2, Maximum);
 
             return comparand;
         }
