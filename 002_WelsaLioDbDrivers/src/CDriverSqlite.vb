@@ -362,7 +362,7 @@ Public Class CDriverSqlite
             ' a comma, and Extra is appended with no separator.
             .ConnectionString = String.Format(
                 "URI=file:{0};version=3;UseUTF16Encoding=True;",
-                oValue.Server.Replace("/", "\")
+                oValue.Server.Replace("/", IO.Path.DirectorySeparatorChar)
             )
             If (Not String.IsNullOrEmpty(oValue.ExtendedProperties)) Then
                 .ConnectionString &= ("," & oValue.ExtendedProperties)

@@ -11,6 +11,6 @@ Public Class WelsaLioDatabase
     End Sub
 
     Protected Overrides Function CreateDbInstance() As CDatabase
-        Return New WelsaLioDatabase With {._DB_Connection = Me._DB_Connection, .Log = Me.Log}
+        Return New WelsaLioDatabase()
     End Function
 End Class
