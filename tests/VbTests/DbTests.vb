@@ -118,3 +118,15 @@ Public Class DbTests
         End Try
     End Sub
 End Class
+
+Public Class DbSqlServerTests
+    <Fact>
+    Public Sub SqlServer_OpensThroughCDriverSql()
+        Using db As New WelsaLio.Db.Drivers.WelsaLioDatabase()
+            ' No SQL Server runs here: the open reaches CDriverSql and fails on the connection.
+            db._DB_Connection = New S_Connection With {.Type = EnumType.Sql, .Server = "127.0.0.1,1", .User = "sa", .Password = "x", .TimeOut = 1}
+            Assert.False(db._DB_Open("master"))
+            Assert.IsType(Of System.Data.SqlClient.SqlException)(db._DB_Err)
+        End Using
+    End Sub
+End Class
