@@ -1,7 +1,9 @@
 ''' <summary>
 ''' CDatabase through WelsaLio.Db.Drivers.WelsaLioDatabase, as the program uses it: MariaDB (each
-''' test in a schema it creates and drops) and a SQLite file in a temp folder.
+''' test in a schema it creates and drops) and a SQLite file in a temp folder. One collection, so
+''' that no other test here writes the shared last error (_DB_Err) meanwhile.
 ''' </summary>
+<Collection("WelsaLio.Db")>
 Public Class DbTests
     Implements IDisposable
 
@@ -119,6 +121,7 @@ Public Class DbTests
     End Sub
 End Class
 
+<Collection("WelsaLio.Db")>
 Public Class DbSqlServerTests
     <Fact>
     Public Sub SqlServer_OpensThroughCDriverSql()
