@@ -5,6 +5,11 @@ namespace WelsaLio.Tasks;
 /// </summary>
 public sealed class OrderedTaskScheduler : TaskScheduler
 {
+    /// <summary>
+    /// The scheduler whose queue the current thread is running, if any.
+    /// </summary>
+    [ThreadStatic]
+    private static OrderedTaskScheduler t_running;
     private readonly LinkedList<Task> _tasks = new LinkedList<Task>();
     private bool _running;
 
@@ -24,6 +29,7 @@ public sealed class OrderedTaskScheduler : TaskScheduler
 
     private void RunQueued()
     {
+        t_running = this;
         while (true)
         {
             Task task;
@@ -32,6 +38,7 @@ public sealed class OrderedTaskScheduler : TaskScheduler
                 if (_tasks.Count == 0)
                 {
                     _running = false;
+                    t_running = null;
                     return;
                 }
                 task = _tasks.First.Value;
@@ -41,8 +48,24 @@ public sealed class OrderedTaskScheduler : TaskScheduler
         }
     }
 
-    // Inlining would let a task overtake the ones queued before it.
-    protected override bool TryExecuteTaskInline(Task task, bool taskWasPreviouslyQueued) => false;
+    /// <summary>
+    /// Inlines only on the thread that is running this queue (a task waiting on another one of
+    /// this scheduler), so a task never overtakes the ones queued before it elsewhere.
+    /// </summary>
+    protected override bool TryExecuteTaskInline(Task task, bool taskWasPreviouslyQueued)
+    {
+        if (t_running != this)
+            return false;
+        if (taskWasPreviouslyQueued)
+        {
+            lock (_tasks)
+            {
+                if (!_tasks.Remove(task))
+                    return false;
+            }
+        }
+        return TryExecuteTask(task);
+    }
 
     protected override IEnumerable<Task> GetScheduledTasks()
     {
