@@ -591,15 +591,15 @@ Public Class CDriverSqlite
         Dim _ret() As S_DBField
         Dim oField As S_DBField
 
-        If (_TBL_Open(oAdapter, "PRAGMA table_info(" & Table) = True) Then
+        If (_TBL_Open(oAdapter, "PRAGMA table_info(" & Table & ")") = True) Then
             __data = oAdapter.DataSet.Tables(0)
             Try
                 ' A failing row ends the loop, and the fields read before it are still returned.
                 ' If the table cannot be opened, an empty array is returned.
                 For iRow = 0 To __data.Rows.Count - 1
                     oField = New S_DBField
-                    oField.Name = CType(__data.Rows(iRow).Item(0), String)
-                    sType = __data.Rows(iRow).Item(1).ToString.ToLower
+                    oField.Name = CType(__data.Rows(iRow).Item(1), String)
+                    sType = __data.Rows(iRow).Item(2).ToString.ToLower
                     _TBL_FieldList(sType, oField)
                     oList.Add(oField)
                 Next

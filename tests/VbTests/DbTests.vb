@@ -113,6 +113,8 @@ Public Class DbTests
             Assert.Equal(1L, mDb._DB_CommandExecute("INSERT INTO t (name) VALUES ('beta')"))
 
             Assert.Equal(New List(Of String) From {"alpha", "beta"}, ReadNames("SELECT name FROM t ORDER BY id"))
+            Dim f = mDb._TBL_FieldList("t")
+            Assert.Equal("id|INTEGER|Int32,name|TEXT|String", String.Join(",", f.Select(Function(x) x.Name & "|" & x.TypeStr & "|" & x.Type.ToString())))
             mDb._DB_Close()
             Assert.True(File.Exists(Path.Combine(folder, "test.db")))
         Finally
