@@ -194,7 +194,7 @@ Partial Public Class CZelos
                                 ' days, span.Days is 2 and three rows are added. If endDate is
                                 ' before startDate, Days is negative and no rows are added. A
                                 ' failed TryParseExact leaves the date at DateTime.MinValue.
-                                For day = 0 To dayCount
+                                For day As Integer = 0 To dayCount
                                     Dim dayRow = .NewRow
                                     dayRow(StringTable.GetString(2006596373)) = firstDay.AddDays(day)
                                     .Rows.Add(dayRow)
@@ -238,7 +238,7 @@ Partial Public Class CZelos
                                 DateTime.TryParseExact(startDate, StringTable.GetString(2006604509), CultureInfo.InvariantCulture, DateTimeStyles.None, firstDay)
                                 Dim span = lastDay.Subtract(firstDay)
                                 Dim dayCount = span.Days
-                                For day = 0 To dayCount
+                                For day As Integer = 0 To dayCount
                                     Dim dayRow = .NewRow
                                     dayRow(StringTable.GetString(2006596373)) = firstDay.AddDays(day)
                                     .Rows.Add(dayRow)
@@ -406,7 +406,7 @@ Partial Public Class CZelos
                         ' to the list.
                         matcher.CurrentGroup.Priority2 = CLng(schedulerTable.Rows(i).Item(StringTable.GetString(2006627402)))
                         matcher.CurrentGroup.Sequence = CLng(schedulerTable.Rows(i).Item(StringTable.GetString(2006627773)))
-                        matcher.CurrentGroup.Label = groupLabel
+                        matcher.CurrentGroup.Code = groupLabel
                         '
                         Dim exportItem As New CZelos.CExportItem
                         exportItem.ID = CType(schedulerTable.Rows(i).Item(StringTable.GetString(2006603876)), Long)
@@ -486,7 +486,7 @@ Partial Public Class CZelos
                             exportItem.ExcludeIdentifiers = excludeIdentifiers
                         End If
                         '
-                        FillExportItem(export, exportItem)
+                        FillExportItem(export, exportItem, schedulerTable.Rows(i), sourceRows, sources)
 
                         'se NON trovo il record aggiungo un nuovo item alla lista
                         groupIndex = groups.FindIndex(AddressOf matcher.MatchesItem)

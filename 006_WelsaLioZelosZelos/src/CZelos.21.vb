@@ -74,7 +74,7 @@ Partial Public Class CZelos
 
                     bIsPY = CInt(dRow(StringTable.GetString(2006603000))) = 0
 
-                    Dim vListaContrattoSchedulerValid As List(Of modStructure.S_ContractSchedulerValid) = vDrowContract.Where(Function(x) x.Start <= TEST AndAlso x.Stop >= TEST).ToList()
+                    Dim vListaContrattoSchedulerValid As List(Of modStructure.S_ContractSchedulerValid) = vDrowContract.Where(Function(x) x.DateFrom <= TEST AndAlso x.DateTo >= TEST).ToList()
                     If Not IsDBNull(dRow(StringTable.GetString(2006588664))) Then
                         If dRow(StringTable.GetString(2006588664)) > 0 And dRow(StringTable.GetString(2006588553)) > 0 Then
                             ' Counters go back to 0.5 only when the date differs from the last

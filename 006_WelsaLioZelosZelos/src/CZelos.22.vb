@@ -138,12 +138,12 @@ Partial Public Class CZelos
 
                     ' Syncing existing times is committed in its own transaction, before the
                     ' detail import for the area starts.
-                    Database._DB_Transaction(EnumTransaction.BeginTransaction)
+                    Database._DB_Transaction(EnumTransaction.Begin)
                     'add to existing contracts
                     SyncExistingTimes(iImport, iListOfYears, blClearLinepunch, tArea, contractNumbersFromFiles, lExistingContracts, tAreaSchedule)
-                    Database._DB_Transaction(EnumTransaction.EndTransaction)
+                    Database._DB_Transaction(EnumTransaction.Commit)
 
-                    Database._DB_Transaction(EnumTransaction.BeginTransaction)
+                    Database._DB_Transaction(EnumTransaction.Begin)
 
                     iProgress += 100
 
@@ -161,7 +161,7 @@ Partial Public Class CZelos
                     ' so both commit together.
                     RemoveMaterials(contractNumbersFromFiles)
 
-                    Database._DB_Transaction(EnumTransaction.EndTransaction)
+                    Database._DB_Transaction(EnumTransaction.Commit)
 
                 Next
 
@@ -259,7 +259,7 @@ Partial Public Class CZelos
 
         Dim tMaterial As New S_Materials
         Dim lMaterials As List(Of S_Materials) = tAreaSchedule.Materials
-        GetContractMaterial(iImport, iContract, tScheduler, lMaterials, tMaterial)
+        _Import_Material_Insert(iImport, iContract, tScheduler, lMaterials, tMaterial)
         AddContractTimes(iImport, iContract, lCustomer, tScheduler, contractNumbersFromFiles, tSchedulerDetail, tMaterial)
 
     End Sub

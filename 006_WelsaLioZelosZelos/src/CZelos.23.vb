@@ -45,7 +45,7 @@ Partial Public Class CZelos
 				Try
 					Dim _Uri = New Uri(String.Format(StringTable.dje_z7KKR9JB5_ejd(2006628832), importName, areaId), UriKind.Relative)
 					Dim resource As New CyrarenWebResource(_Uri)
-					resource.Download(Of CyrarenXmlSynchronousStreamConsumer)(settings.ApiKey, AddressOf ConsumerCache.Default.ConvertResponse, parser, False)
+					resource.Download(Of CyrarenXmlSynchronousStreamConsumer)(settings.ApiKey, AddressOf CreateXmlConsumer, parser, False)
 				Catch ex As Exception
 					AddImportMessage(messages, String.Format(My.Resources.strings.Import_Cyraren_DownloadException, importName, area.Name, ex.Message))
 					Continue For
@@ -85,13 +85,13 @@ Partial Public Class CZelos
 						newItem.Subcategory = String.Empty
 						newItem.Department = String.Empty
 
-						newItem.iPrice = entry.Transaction.Price
+						newItem.Price = entry.Transaction.Price
 						newItem.ParentId = entry.Order.SellLengthMs
 						newItem.AdvCategory = New S_AdvCategory() With {.ID = entry.Category.Id, .Description = entry.Category.Name, .ExtCode = entry.Category.ExtCode}
 
-						newItem._SolveTimeConflict()
+						newItem.BuildCategory()
 
-						newItem._SetPlayTime(entry.EventTime, itemNumber, cluster)
+						newItem.AddTime(entry.EventTime, itemNumber, cluster)
 
 						items.Add(newItem)
 					End If
@@ -127,7 +127,7 @@ Partial Public Class CZelos
 				If String.Compare(fileName, item.Title, True) = 0 Then
 					If String.Compare(orderId.ToString(), item.Note2, True) = 0 Then
 						itemNumber += 2
-						item._SetPlayTime(eventTime, itemNumber, cluster)
+						item.AddTime(eventTime, itemNumber, cluster)
 
 						Return True
 					End If

@@ -47,8 +47,8 @@ Partial Public Class CZelos
 
             ' Collects distinct Note2 codes and distinct dates. IndexOf makes each check
             ' linear, so the loop costs grow with the square of the item count.
-            If _Temp.Codes.IndexOf(Database._Conv_DataToStr(_DataNew(_Index).Note2)) < 0 Then
-                _Temp.Codes.Add(Database._Conv_DataToStr(_DataNew(_Index).Note2))
+            If _Temp.Names.IndexOf(Database._Conv_DataToStr(_DataNew(_Index).Note2)) < 0 Then
+                _Temp.Names.Add(Database._Conv_DataToStr(_DataNew(_Index).Note2))
             End If
 
             If _Date.IndexOf(_DataNew(_Index).Date6) < 0 Then
@@ -150,7 +150,7 @@ Partial Public Class CZelos
         ' contracts load, Keys gets nothing from this step, and the scheduler query below is
         ' skipped.
         Dim _CodeValues As New List(Of Long)
-        For Each _Code As String In _Temp.Codes
+        For Each _Code As String In _Temp.Names
             Dim _CodeValue As Long
             If Long.TryParse(_Code, Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture, _CodeValue) Then
                 _CodeValues.Add(_CodeValue)

@@ -166,13 +166,13 @@ Partial Public Class CZelos
             ' Walk backwards because a failing entry is removed from TimeCodes, ItemIds and
             ' LinkIds at the same index, and going down keeps the positions not yet visited
             ' unchanged. The three lists must stay the same length and aligned.
-            For timeIndex = items(itemIndex).TimeCodes.Count - 1 To 0 Step -1
+            For timeIndex = items(itemIndex).Times.Count - 1 To 0 Step -1
 
                 Dim timeMS As Long
 
                 timeMS =
                     _ToMillisecond(EnumTimeObjectType.Integer,
-                                   items(itemIndex).TimeCodes(timeIndex) *
+                                   items(itemIndex).Times(timeIndex) *
                                    100000)
 
                 Dim isValid As Boolean
@@ -291,7 +291,7 @@ Partial Public Class CZelos
 
                         If idTimes >= 0 Then
 
-                            items(itemIndex).TimeCodes(timeIndex) =
+                            items(itemIndex).Times(timeIndex) =
                                 times(idTimes).ID
 
                             isValid = True
@@ -318,7 +318,7 @@ Partial Public Class CZelos
 
                             If idTimes >= 0 Then
 
-                                items(itemIndex).TimeCodes(timeIndex) =
+                                items(itemIndex).Times(timeIndex) =
                                     times(idTimes).ID
 
                                 Dim timesValidity As List(Of S_TimesValidity)
@@ -354,7 +354,7 @@ Partial Public Class CZelos
 
                         If idTimes >= 0 Then
 
-                            items(itemIndex).TimeCodes(timeIndex) =
+                            items(itemIndex).Times(timeIndex) =
                                 times(idTimes).ID
 
                             Dim timesValidity As List(Of S_TimesValidity)
@@ -397,7 +397,7 @@ Partial Public Class CZelos
 
                         End If
 
-                        Call items(itemIndex).TimeCodes.RemoveAt(timeIndex)
+                        Call items(itemIndex).Times.RemoveAt(timeIndex)
                         Call items(itemIndex).ItemIds.RemoveAt(timeIndex)
                         Call items(itemIndex).LinkIds.RemoveAt(timeIndex)
 
@@ -419,7 +419,7 @@ Partial Public Class CZelos
 
                     End If
 
-                    Call items(itemIndex).TimeCodes.RemoveAt(timeIndex)
+                    Call items(itemIndex).Times.RemoveAt(timeIndex)
                     Call items(itemIndex).ItemIds.RemoveAt(timeIndex)
                     Call items(itemIndex).LinkIds.RemoveAt(timeIndex)
 

@@ -83,11 +83,11 @@ Partial Public Class CZelos
 
             idLog = Database._TBL_Open("" & _Table.MaterialValid & "" & sGroupWhere & ")")
             vDataRow = Database._TBL_DataRow(idLog)
-            ReDim oSchedule.MaterialValids(vDataRow.Length - 1)
+            ReDim oSchedule.MaterialValidity(vDataRow.Length - 1)
             For iLoop = 0 To vDataRow.Length - 1 Step 1
                 Call _Init(oMaterialValid)
                 Call _Load(oMaterialValid, vDataRow(iLoop))
-                oSchedule.MaterialValids(iLoop) = oMaterialValid
+                oSchedule.MaterialValidity(iLoop) = oMaterialValid
             Next
             vDataRow = New DataRow() {}
             Call Database._TBL_Close(idLog)
@@ -330,7 +330,7 @@ Partial Public Class CZelos
                         ' The save runs only after a successful build with bSaveDB set, and its
                         ' result becomes the return value.
                         If SeekTimes AndAlso oSchedule.SeekSettings.bSaveDB Then
-                            SeekTimes = _TimeSeek_Save_SqlCommand(oSchedule, vTimeSeek_Check, oLog, dContractTime, oProduct)
+                            SeekTimes = SaveContractTimes(oSchedule, vTimeSeek_Check, oLog, dContractTime, oProduct)
                         End If
                 End Select
             End If
@@ -384,7 +384,7 @@ Partial Public Class CZelos
 
         Call LoadTemplateChecks(vTimeSeek_Check, oStruct)
 
-        _TimeSeek_Sort = _TimeSeek_Sort(False, oStruct, vTimeSeek_Check, Nothing, vContractTime)
+        _TimeSeek_Sort = _ZeusLoadContractTimeMaster3(False, oStruct, vTimeSeek_Check, Nothing, vContractTime)
 
 
         oStruct.SchedulerDetails = Nothing
@@ -405,7 +405,7 @@ Partial Public Class CZelos
         ReDim oStruct.SchedulerDetails(0)
         oStruct.SchedulerDetails(0) = oSchedulerDetail
         Call LoadTemplateChecks(vTimeSeek_Check, oStruct)
-        _TimeSeek_Save = _TimeSeek_Save_SqlCommand(oStruct, vTimeSeek_Check, Nothing, vContractTime, New S_Products)
+        _TimeSeek_Save = SaveContractTimes(oStruct, vTimeSeek_Check, Nothing, vContractTime, New S_Products)
         oStruct.SchedulerDetails = Nothing
         vTimeSeek_Check = Nothing
     End Function

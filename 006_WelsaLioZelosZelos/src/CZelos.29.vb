@@ -4,20 +4,20 @@ Imports WelsaLio.Zelos.modStructure
 
 Partial Public Class CZelos
 
-    Private Sub CollectAreaSets(ByRef schedule As ContractSchedule, ByVal areaSets As List(Of AreaSetQuantity), ByVal setRecords As List(Of S_Sets))
+    Private Sub CollectAreaSets(ByRef schedule As ContractSchedule, ByVal areaSets As List(Of SlotRequest), ByVal setRecords As List(Of S_Sets))
         Dim i As Integer
         Dim setParts As String()
         Dim setFields As String()
         Dim rows As DataRow()
         Dim tableId As Integer
         Dim setIds As HashSet(Of Long)
-        Dim areaSet As AreaSetQuantity
+        Dim areaSet As SlotRequest
         Dim j As Integer
         Dim lastDetail As Integer
         Dim setRecord As S_Sets
 
         setRecord = New S_Sets
-        areaSet = New AreaSetQuantity
+        areaSet = New SlotRequest
         ReDim setParts(-1)
         ReDim setFields(-1)
         ReDim rows(-1)
@@ -36,7 +36,7 @@ Partial Public Class CZelos
                         ' Entries with fewer than two fields are skipped. Val yields 0 for
                         ' non-numeric text, so such quantities fall out at the next check.
                         If setFields.Length >= 2 Then
-                            areaSet.SetId = CLng(Val(setFields(0)))
+                            areaSet.TimeID = CLng(Val(setFields(0)))
                             areaSet.Quantity = CInt(Val(setFields(1)))
                             If areaSet.Quantity > 0 Then
                                 areaSet.DetailIndex = i
@@ -44,7 +44,7 @@ Partial Public Class CZelos
                                 ' The hash set keeps each set id once, so a set shared by several
                                 ' areas is loaded only once. areaSets still keeps one entry per
                                 ' area.
-                                setIds.Add(areaSet.SetId)
+                                setIds.Add(areaSet.TimeID)
                             End If
                         End If
                     End If
@@ -53,7 +53,7 @@ Partial Public Class CZelos
                 ReDim setParts(-1)
             Else
                 areaSet.AreaId = schedule.SchedulerDetails(i).IDArea
-                areaSet.SetId = 0
+                areaSet.TimeID = 0
                 If schedule.SeekSettings.SeekRange = EnumTimeSeekRange.OptionalPeriod Then
                     areaSet.Quantity = schedule.Classification.QuantityOpt
                 Else
@@ -100,7 +100,7 @@ Partial Public Class CZelos
         ' Sunday.
         ReDim dayFlags(7)
         For i = 0 To schedule.SchedulerDetails.Count - 1
-            areaDate.AreaId = schedule.SchedulerDetails(i).IDArea
+            areaDate.IDArea = schedule.SchedulerDetails(i).IDArea
 
             ' Flags are reset for each area, so an area with empty Days gets no valid dates.
             For dayIndex = 0 To 6
@@ -151,7 +151,7 @@ Partial Public Class CZelos
                 End If
                 If isValid Then
                     validCount += 1
-                    areaDate.ValidDate = dateMatcher.TargetDate
+                    areaDate.DayDate = dateMatcher.TargetDate
                     areaDates.Add(areaDate)
 
                     ' Date.MinValue means unset. The ByRef bounds span all areas.

@@ -103,7 +103,7 @@ Partial Public Class CZelos
 
         Try
 
-            LoadSlotRequests(oSchedulerRecalculate, lSlotRequests, lSets)
+            CollectAreaSets(oSchedulerRecalculate, lSlotRequests, lSets)
 
             dFirstDate = Date.MinValue
             dLastDate = Date.MinValue
@@ -397,7 +397,7 @@ Partial Public Class CZelos
 
                                     If lSlotRequests(nRequestIndex).DetailIndex = i Then
 
-                                        oValids = oSchedulerRecalculate.ValidPeriods.Where(
+                                        oValids = oSchedulerRecalculate.SchedulerValids.Where(
                                             Function(cV As modStructure.S_ContractSchedulerValid)
                                                 Return cV.DateFrom <= lSeekDates(nDateIndex) AndAlso cV.DateTo >= lSeekDates(nDateIndex)
                                             End Function)

@@ -194,9 +194,9 @@ Partial Public Class CZelos
         Try
             ' Deletes, inserts and detail updates share this transaction, so a failure at any
             ' step rolls all of them back.
-            Database._DB_Transaction(WelsaLio.Db.EnumTransaction._DB_Transaction_Begin)
+            Database._DB_Transaction(WelsaLio.Db.EnumTransaction.Begin)
 
-            SeekContractTimes(True, schedule, checks, entries, contractTimes)
+            _ZeusLoadContractTimeMaster3(True, schedule, checks, entries, contractTimes)
             Dim ails As String
             For ia = 0 To schedule.SchedulerDetails.Length - 1
                 d59.Add(schedule.SchedulerDetails(ia).ID)
@@ -243,14 +243,14 @@ Partial Public Class CZelos
                 Database._DB_CommandExecute(ails)
             Next
 
-            Database._DB_Transaction(WelsaLio.Db.EnumTransaction._DB_Transaction_Commit)
+            Database._DB_Transaction(WelsaLio.Db.EnumTransaction.Commit)
             Saved = True
 
         Catch
 
             ' Any exception ends here and the function returns False; only a completed commit
             ' sets Saved.
-            Database._DB_Transaction(WelsaLio.Db.EnumTransaction._DB_Transaction_Rollback)
+            Database._DB_Transaction(WelsaLio.Db.EnumTransaction.RollBack)
 
         End Try
         d59.Clear()

@@ -130,45 +130,45 @@ Partial Public Class CZelos
                 For iLoop As Integer = 0 To Conditions.Count - 1
                     Select Case Conditions(iLoop)
                         Case modEnum.EnumTypeTemplateCondition.Customer
-                            iRet = sx.Info.CustomerId.CompareTo(sy.Info.CustomerId)
+                            iRet = sx.Item.CustomerCount.CompareTo(sy.Item.CustomerCount)
 
                         Case modEnum.EnumTypeTemplateCondition.Category
-                            iRet = sx.Info.CategoryId.CompareTo(sy.Info.CategoryId)
+                            iRet = sx.Item.CategoryCount.CompareTo(sy.Item.CategoryCount)
 
                         Case modEnum.EnumTypeTemplateCondition.Subcategory
-                            iRet = sx.Info.SubcategoryId.CompareTo(sy.Info.SubcategoryId)
+                            iRet = sx.Item.SubcategoryCount.CompareTo(sy.Item.SubcategoryCount)
 
                         ' Entries with more length left sort first. With LengthMax 60 and 20 used
                         ' (40 left) against 60 and 30 used (30 left), the first entry comes before
                         ' the second.
                         Case modEnum.EnumTypeTemplateCondition.Length_Left
-                            If (sx.Limits.LengthMax - sx.Info.LengthUsed) < (sy.Limits.LengthMax - sy.Info.LengthUsed) Then
+                            If (sx.Detail.LengthMax - sx.Item.LengthUsed) < (sy.Detail.LengthMax - sy.Item.LengthUsed) Then
                                 iRet = 1
-                            ElseIf (sx.Limits.LengthMax - sx.Info.LengthUsed) > (sy.Limits.LengthMax - sy.Info.LengthUsed) Then
+                            ElseIf (sx.Detail.LengthMax - sx.Item.LengthUsed) > (sy.Detail.LengthMax - sy.Item.LengthUsed) Then
                                 iRet = -1
                             End If
 
                         ' Entries with less length used sort first.
                         Case modEnum.EnumTypeTemplateCondition.Length_Used
-                            If sx.Info.LengthUsed < sy.Info.LengthUsed Then
+                            If sx.Item.LengthUsed < sy.Item.LengthUsed Then
                                 iRet = -1
-                            ElseIf sx.Info.LengthUsed > sy.Info.LengthUsed Then
+                            ElseIf sx.Item.LengthUsed > sy.Item.LengthUsed Then
                                 iRet = 1
                             End If
 
                         ' Like Length_Left, entries with more spots left (NrMax minus NumberUsed)
                         ' sort first.
                         Case modEnum.EnumTypeTemplateCondition.Number_Left
-                            If (sx.Limits.NrMax - sx.Info.NumberUsed) < (sy.Limits.NrMax - sy.Info.NumberUsed) Then
+                            If (sx.Detail.NrMax - sx.Item.NumberUsed) < (sy.Detail.NrMax - sy.Item.NumberUsed) Then
                                 iRet = 1
-                            ElseIf (sx.Limits.NrMax - sx.Info.NumberUsed) > (sy.Limits.NrMax - sy.Info.NumberUsed) Then
+                            ElseIf (sx.Detail.NrMax - sx.Item.NumberUsed) > (sy.Detail.NrMax - sy.Item.NumberUsed) Then
                                 iRet = -1
                             End If
 
                         Case modEnum.EnumTypeTemplateCondition.Number_Used
-                            If sx.Info.NumberUsed < sy.Info.NumberUsed Then
+                            If sx.Item.NumberUsed < sy.Item.NumberUsed Then
                                 iRet = -1
-                            ElseIf sx.Info.NumberUsed > sy.Info.NumberUsed Then
+                            ElseIf sx.Item.NumberUsed > sy.Item.NumberUsed Then
                                 iRet = 1
                             End If
 
@@ -236,6 +236,8 @@ Partial Public Class CZelos
         Public Amount As Double
         Public ParentId As Long?
         Public AdvCategory As S_AdvCategory?
+        Public Price As Integer
+        Public lIDMaterial As New List(Of Long)
     End Class
 
 #End Region

@@ -338,13 +338,29 @@ Partial Public Class CZelos
 
         Dim IdProduct As Integer
         Dim IdArea As Integer
+
+        Dim IDTime As Long
+        Dim DayDate As Date
+        Dim DateStart As Date
+        Dim IDPJ As Long
+        Dim IDRisorsa As Integer
+        Dim CtrCount As Integer
+        Dim OrdinalState As Integer
+        Dim iUserADVCategory As Integer
+        Dim iUserADVCustomer As Integer
+        Dim iUserADVSubCategory As Integer
+        Dim CategoryCount As Integer
+        Dim CustomerCount As Integer
+        Dim SubcategoryCount As Integer
+        Dim LengthUsed As Integer
+        Dim NumberUsed As Integer
     End Structure
 
     Private Structure ContractRecord
-        Dim Code As String
-        Dim IdArea As SegmentKind
-        Dim Date_Start As DateTime
-        Dim Date_End As DateTime
+        Dim Values As String
+        Dim Kind As SegmentKind
+        Dim StartDate As DateTime
+        Dim EndDate As DateTime
     End Structure
 
     Private Structure FieldGroup
@@ -362,6 +378,12 @@ Partial Public Class CZelos
         Dim MaterialId As Integer
         Dim Checked As Boolean
         Dim ContractId As Long
+        Dim TimeID As Long
+        Dim TimeValue As Long
+        Dim RangeIndex As Integer
+        Dim Index As Integer
+        Dim SourceTime As Integer
+        Dim Forced As Boolean
     End Structure
 
     Private Structure SlotRecord
@@ -377,8 +399,8 @@ Partial Public Class CZelos
     End Structure
 
     Private Structure AreaDate
-        Dim Day As DateTime
-        Dim Value As Long
+        Dim DayDate As DateTime
+        Dim IDArea As Long
     End Structure
 
     Private Structure BestMatch
@@ -389,17 +411,25 @@ Partial Public Class CZelos
         Dim Gap2 As Integer
         Dim Gap3 As Integer
         Dim Gap4 As Integer
+        Dim FirstSlot As Integer
+        Dim SecondSlot As Integer
+        Dim SecondStart As Integer
+        Dim FirstDelta As Long
+        Dim SecondDelta As Integer
     End Structure
 
     Private Structure TimeEntry
         Dim Classification As modStructure.S_ContractTime
-        Dim IsNew As Boolean
+        Dim IsInserted As Boolean
     End Structure
 
     Private Structure Placement
         Dim Entry As TimeEntry
         Dim Slot As Integer
         Dim Offset As Integer
+        Dim MaterialId As Long
+        Dim Order As Integer
+        Dim SortIndex As Integer
     End Structure
 
     Private Structure ColumnValue
@@ -419,14 +449,14 @@ Partial Public Class CZelos
         ''' <summary>
         ''' Structure with data of the scheduler
         ''' </summary>
-        Dim Scheduler As modStructure.S_Times
+        Dim TimeSlot As modStructure.S_Times
 
         ''' <summary>
         ''' Structure with the programmation
         ''' </summary>
-        Dim SchedulerDetail As modStructure.S_TimesDetail
+        Dim Detail As modStructure.S_TimesDetail
 
-        Dim MyTime As ItemRecord
+        Dim Item As ItemRecord
 
     End Structure
 
@@ -438,7 +468,7 @@ Partial Public Class CZelos
         Dim SeekSettings As modStructure.S_TimeSeek
         Dim CustomerInfo As modStructure.S_Contract
         Dim Classification As modStructure.S_ContractScheduler
-        Dim ValidDates() As modStructure.S_ContractSchedulerValid
+        Dim SchedulerValids() As modStructure.S_ContractSchedulerValid
         Dim SchedulerDetails() As modStructure.S_ContractSchedulerDetail
         Dim Materials() As modStructure.S_Materials
         Dim MaterialValidity() As modStructure.S_MaterialValid

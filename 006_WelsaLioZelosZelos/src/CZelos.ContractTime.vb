@@ -189,7 +189,7 @@ Partial Public Class CZelos
 
             ' All updates are committed together. Slots that failed rotation still reach this
             ' point with IDMaterial 0, and they are written if that differs from the stored value.
-            Database._DB_Transaction(EnumTransaction.t_Begin)
+            Database._DB_Transaction(EnumTransaction.Begin)
 
             'Update Data
             For iCol = 0 To vContractTime.Length - 1
@@ -198,7 +198,7 @@ Partial Public Class CZelos
                     Database._DB_CommandExecute(vTmp)
                 End If
             Next
-            Database._DB_Transaction(EnumTransaction.t_Commit)
+            Database._DB_Transaction(EnumTransaction.Commit)
 
         End If
 

@@ -25,7 +25,7 @@ Partial Public Class CZelos
 
     ' For dxReporting no media lookup runs, so drmedia stays Nothing and only schedule-row values
     ' are used.
-    If dExportData.FromMediaMgr <> enumExportMediaManager.dxReporting Then
+    If dExportData.FromMediaMgr <> modEnum.EnumFromMediaManager.None Then
 
       Dim filter As New RowFilter()
       ' Stays 0 when the chosen guid column is null.
@@ -219,7 +219,7 @@ Partial Public Class CZelos
       keyText = timeText
     End If
 
-    group.Key = prefix + keyText.Replace(" "c, "_"c)
+    group.Code = prefix + keyText.Replace(" "c, "_"c)
     Return group
   End Function
 

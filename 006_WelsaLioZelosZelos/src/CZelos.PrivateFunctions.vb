@@ -216,13 +216,13 @@ Partial Public Class CZelos
 		LengthMax = -1
 
 		' Totals are worked out only for a positive Group1 and a validity found for DateStart.
-		If Range.TimesGroup.Group1 > 0 Then
-			iX = _TimesValidityGetIndex(DateStart, Range.IDAdvType.ID, TimeValidity)
+		If Range.Detail.Group1 > 0 Then
+			iX = _TimesValidityGetIndex(DateStart, Range.TimeSlot.ID, TimeValidity)
 
 			If iX >= 0 Then
 				For i = 0 To TimesDetail.Count - 1
 					With TimesDetail(i)
-						If .IDTimes = Range.IDAdvType.ID AndAlso .Group1 = Range.TimesGroup.Group1 AndAlso
+						If .IDTimes = Range.TimeSlot.ID AndAlso .Group1 = Range.Detail.Group1 AndAlso
 							.IdValidity = TimeValidity(iX).ID Then
 							NrMax = Math.Max(NrMax, .NrMax)
 							LengthMax = Math.Max(LengthMax, .LengthMax)
@@ -238,7 +238,7 @@ Partial Public Class CZelos
 						la = PeriodOverlap(i)
 						' Sums entries for this type whose AdvType2 is collected. For example,
 						' CtrCount values of 2 and 1 give iRangeEL1 = 3.
-						If la.IDRisorsa = Range.IDAdvType.ID AndAlso iAdvType.IndexOf(CInt(la.AdvType2)) >= 0 Then
+						If la.IDRisorsa = Range.TimeSlot.ID AndAlso iAdvType.IndexOf(CInt(la.AdvType2)) >= 0 Then
 							iRangeEL1 += la.CtrCount
 							iRangeEL2 += la.OrdinalState
 						End If

@@ -122,7 +122,7 @@ Partial Public Class CZelos
 			Select Case FromMediaMgr
 
 				Case EnumFromMediaManager.Empty, EnumFromMediaManager.Philo
-					TimeTable = ZelosExport_GetTimes(oExport, strFilterArea, StartDate, EndDate)
+					TimeTable = BuildExportQuery(oExport, strFilterArea, StartDate, EndDate)
 					RepTable = BuildReportBlock(oExport, strFilterArea, StartDate, EndDate)
 				Case EnumFromMediaManager.ExternalManager
 					TimeTable = _Table.ContractTime _
@@ -391,7 +391,7 @@ Partial Public Class CZelos
 
 					drRow = ExportTable.Rows(iCntRep)
 					oCExportFull_Adv.CurrentKey = BuildScheduleKey(drRow)
-					itemToAdd = CreateExportItem(drRow, oExport, ListAreas, Categories, typesLookup, AreasMediaMgr, dictAdvCateg, dictSubCat, EsitoQuery, dbMgr)
+					itemToAdd = ReadExportDataFromRecord(drRow, oExport, ListAreas, Categories, typesLookup, AreasMediaMgr, dictAdvCateg, dictSubCat, EsitoQuery, dbMgr)
 					idx2 = ListGroups.FindIndex(AddressOf oCExportFull_Adv.EqualsItem)
 
 					If idx2 < 0 Then
@@ -478,7 +478,7 @@ Partial Public Class CZelos
 								' The key counter restarts for each section as well as each day.
 								' Section A gets suffixes 1, 2, 3, and section B starts again at
 								' 1.
-								PrevCodSpotfile = ListGroups(iCntRep).SectionName
+								PrevCodSpotfile = ListGroups(iCntRep).Code
 
 								If Not PrevCodSpotfile = PrevText Then
 									PrevText = PrevCodSpotfile

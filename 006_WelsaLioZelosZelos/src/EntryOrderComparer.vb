@@ -13,13 +13,13 @@ Friend NotInheritable Class EntryOrderComparer
     ''' Sorts by date, then name, then priority highest first, then sequence ascending. Inverting
     ''' flips only the priority and sequence steps, so date and name order never change.
     ''' </summary>
-    Public Overloads Function Compare(ByVal x As CZelos.ExportGroup, ByVal y As CZelos.ExportGroup) As Integer
+    Public Overrides Function Compare(ByVal x As CZelos.ExportGroup, ByVal y As CZelos.ExportGroup) As Integer
         Dim result As Integer
         Dim cmp As Integer = x.Date3.CompareTo(y.Date3)
         If cmp <> 0 Then
             result = cmp
         Else
-            cmp = String.Compare(x.Name, y.Name)
+            cmp = String.Compare(x.Code, y.Code)
             If cmp <> 0 Then
                 result = cmp
             Else
@@ -45,10 +45,10 @@ Friend NotInheritable Class EntryOrderComparer
     ''' <summary>
     ''' Uses the same four fields as GetHashCode, so groups that are equal here always hash alike.
     ''' </summary>
-    Public Overloads Function Equals(ByVal x As CZelos.ExportGroup, ByVal y As CZelos.ExportGroup) As Boolean
-        Return x.Date3 = y.Date3 AndAlso x.Name = y.Name AndAlso x.Priority2 = y.Priority2 AndAlso x.Sequence = y.Sequence
+    Public Overloads Overrides Function Equals(ByVal x As CZelos.ExportGroup, ByVal y As CZelos.ExportGroup) As Boolean
+        Return x.Date3 = y.Date3 AndAlso x.Code = y.Code AndAlso x.Priority2 = y.Priority2 AndAlso x.Sequence = y.Sequence
     End Function
-    Public Overloads Function GetHashCode(ByVal x As CZelos.ExportGroup) As Integer
-        Return HashCode.Combine(x.Date3, x.Name, x.Priority2, x.Sequence)
+    Public Overloads Overrides Function GetHashCode(ByVal x As CZelos.ExportGroup) As Integer
+        Return HashCode.Combine(x.Date3, x.Code, x.Priority2, x.Sequence)
     End Function
 End Class

@@ -27,6 +27,10 @@ modEnum
         FromDate
         BeforeDate
         OptionalPeriod
+        ' The command line's names for the ranges above.
+        Manual = FromFirstDay
+        Daily = FromSecondDay
+        BackToDate = FromDate
     End Enum
 
     Public Enum EnumTimeSeekMode
@@ -34,11 +38,15 @@ modEnum
         ''' As the only member and zero, this is also the default for any unset value of this type.
         ''' </summary>
         BestTime = 0
+        ' Other names for the same seek by date and time.
+        DATE_TIME = BestTime
+        Normal = BestTime
     End Enum
 
     Public Enum EnumImportMode
         Cnr = 0
         Cyraren
+        File
     End Enum
 
     Public Enum EnumProgressMode
@@ -60,6 +68,7 @@ modEnum
 
     Public Enum EnumFromMediaManager
         None = 0
+        Empty = None
         Philo
         ExternalManager
     End Enum
@@ -100,6 +109,7 @@ modEnum
         Number_Left
         Priority
         Distance
+        MAX
     End Enum
 
 End Module

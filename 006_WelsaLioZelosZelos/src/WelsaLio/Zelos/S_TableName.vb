@@ -1,0 +1,117 @@
+Namespace modStructure
+
+    ''' <summary>
+    ''' The names the code puts into its SQL: tables, and for the export columns, fragments and keys.
+    ''' CZelos._Table_InitName fills the table names from the connection's prefix.
+    ''' </summary>
+    Public Structure S_TableName
+        Public AdvTypes As String
+        Public Area As String
+        Public Channel As String
+        Public ChildType As String
+        Public Contract As String
+        Public ContractAreaColumn As String
+        Public ContractDetail As String
+        Public ContractFromDateColumn As String
+        Public ContractRowCategoryDescriptionColumn As String
+        Public ContractRowChannelIDColumn As String
+        Public ContractRowChargeColumn As String
+        Public ContractRowCodeColumn As String
+        Public ContractRowExternalIDColumn As String
+        Public ContractRowExtra1Column As String
+        Public ContractRowExtra2Column As String
+        Public ContractRowExtra3Column As String
+        Public ContractRowLinkedIDColumn As String
+        Public ContractRowLinkIDColumn As String
+        Public ContractRowMaterialCodColumn As String
+        Public ContractRowMaterialsColumn As String
+        Public ContractRowTextColumn As String
+        Public ContractScheduler As String
+        Public ContractSchedulerCustomerCodeColumn As String
+        Public ContractSchedulerDetail As String
+        Public ContractSchedulerDetailChannelTypeColumn As String
+        Public ContractSchedulerDetailDateStartColumn As String
+        Public ContractSchedulerIDColumn As String
+        Public ContractSchedulerIDCustomerColumn As String
+        Public ContractSchedulerValid As String
+        Public ContractTime As String
+        Public ContractTimeAreaIDColumn As String
+        Public ContractTimeColumn As String
+        Public ContractTimeDayBeforeColumn As String
+        Public ContractTimeExtCode As String
+        Public ContractTimeFixedTimeColumn As String
+        Public ContractTimeIDCategoryColumn As String
+        Public ContractTimeIDColumn As String
+        Public ContractTimeLanguageColumn As String
+        Public ContractTimeLink As String
+        Public ContractTimeLongIDCategoryColumn As String
+        Public ContractTimeLongTypeColumn As String
+        Public ContractTimePlanSourceColumn As String
+        Public ContractTimePriorityColumn As String
+        Public ContractTimeSpeakerColumn As String
+        Public ContractTimeTimePlayColumn As String
+        Public ContractTimeTypeColumn As String
+        Public currency As String
+        Public Customer As String
+        Public CustomerLastName As String
+        Public ExcludeIdentifiers As String
+        Public ExtMaterialCode As String
+        Public ExtMaterialPart1 As String
+        Public ExtMaterialPart2 As String
+        Public ExtMaterialTitle As String
+        Public FakeTime As String
+        Public [hour] As String
+        Public ignoremark As String
+        Public imptrafund As String
+        Public inversion As String
+        Public LinkedTable As String
+        Public LinkKind As String
+        Public LinkKindValue As String
+        Public LongParentID As String
+        Public MARK As String
+        Public Materials As String
+        Public MaterialValid As String
+        Public MediaAreasCheckID As String
+        Public MediaAreasID As String
+        Public [minute] As String
+        Public nti As String
+        Public Products As String
+        Public reso As String
+        Public [second] As String
+        Public SELECT_FROM As String
+        Public Sets As String
+        Public TemplateCondition As String
+        Public TemplateConditionDetail As String
+        Public timeDescrCateg As String
+        Public timelong_parent_id As String
+        Public Times As String
+        Public TimesDetail As String
+        Public TimesValidity As String
+        Public TimeType As String
+        Public tradv As String
+        Public trareaid As String
+        Public trcategory As String
+        Public trCert As String
+        Public trchanid As String
+        Public trcodspot As String
+        Public trCommercialId As String
+        Public trcontract As String
+        Public trcontratto As String
+        Public trdigital As String
+        Public trfinale As String
+        Public trfinaleclip As String
+        Public trforcefield As String
+        Public trformato As String
+        Public tridsubcateg As String
+        Public trimp As String
+        Public trIntro As String
+        Public trSpotTableName As String
+        Public trsubcateg As String
+        Public visibilitymode As String
+        Public [WHERE] As String
+        Public WHERE_ID As String
+        Public zl_priority_timevoc As String
+        Public ZL_Title As String
+    End Structure
+
+End Namespace
