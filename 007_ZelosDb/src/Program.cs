@@ -73,6 +73,8 @@ namespace ZelosDb {
         /// same command name make Add throw and stop startup.
         /// </summary>
         private static void SearchForCommandManagers() {
+            // Starts empty, so a second Main in the same process registers the commands anew.
+            _commandManagers.Clear();
             Type[] loadedTypes = Assembly.GetExecutingAssembly().GetTypes().Where(type => type.GetInterface("ICommandManager") != null).ToArray();
 
             foreach(Type manager in loadedTypes) {
