@@ -72,7 +72,7 @@ Partial Public Class CZelos
     ''' Resets a structure: every field to its default, text fields to String.Empty.
     ''' </summary>
     Private Sub _Init(Of T As Structure)(ByRef item As T)
-        Dim oItem As Object = New T
+        Dim oItem As ValueType = New T
 
         For Each oField As System.Reflection.FieldInfo In GetType(T).GetFields()
             If oField.FieldType Is GetType(String) Then oField.SetValue(oItem, String.Empty)
@@ -86,7 +86,7 @@ Partial Public Class CZelos
     ''' column, and columns holding DBNull, are left as they are.
     ''' </summary>
     Private Sub _Load(Of T As Structure)(ByRef item As T, ByVal dRow As DataRow)
-        Dim oItem As Object = item
+        Dim oItem As ValueType = item
         Dim oType As Type
 
         For Each oField As System.Reflection.FieldInfo In GetType(T).GetFields()
