@@ -1,6 +1,3 @@
-Imports System.Data.Common
-Imports WelsaLio.Db
-
 ''' <summary>
 ''' The entries the program calls and the helpers the partial files call that no file declared.
 ''' Where a private routine already does the work, the entry hands over to it.
@@ -192,7 +189,7 @@ Partial Public Class CZelos
     ''' </summary>
     Private Sub SaveTable(ByVal iTBL As Integer)
         Database._TBL_CommandBuilderOpen(iTBL, False)
-        DirectCast(Database._TBL_Adapter(iTBL), DbDataAdapter).Update(Database._TBL_DataTable(iTBL))
+        DirectCast(Database._TBL_Adapter(iTBL), System.Data.Common.DbDataAdapter).Update(Database._TBL_DataTable(iTBL))
     End Sub
 
     ''' <summary>

@@ -1,5 +1,3 @@
-Imports WelsaLio.Db
-
 ''' <summary>
 ''' Members of CZelos that its callers use and that no partial file declared: the database it
 ''' creates, the connection state, the error event, the table names and the generic structure
@@ -16,7 +14,7 @@ Partial Public Class CZelos
     ''' <summary>
     ''' The database under the name the program reads its last error from.
     ''' </summary>
-    Public ReadOnly Property _DB As CDatabase
+    Public ReadOnly Property _DB As WelsaLio.Db.CDatabase
         Get
             Return Database
         End Get
