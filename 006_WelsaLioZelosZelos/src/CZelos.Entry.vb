@@ -54,9 +54,9 @@ Partial Public Class CZelos
         Dim iTBL As Integer
         Dim vDRow() As DataRow
 
-        iTBL = Database._TBL_Open("SELECT * FROM " & _Table.ContractScheduler & " WHERE IDContract = " & CStr(IdContratto))
+        iTBL = Database._TBL_Open("SELECT * FROM " & _Table.ContractScheduler)
         If iTBL < 0 Then Return
-        vDRow = Database._TBL_DataRow(iTBL)
+        vDRow = Database._TBL_DataRow(iTBL, "IDContract = " & CStr(IdContratto))
         Database._TBL_Close(iTBL)
 
         For Each dRow As DataRow In vDRow
@@ -102,9 +102,9 @@ Partial Public Class CZelos
         Dim oValid As modStructure.S_ContractSchedulerValid
         Dim iTBL As Integer
 
-        iTBL = Database._TBL_Open("SELECT * FROM " & _Table.ContractSchedulerValid & " WHERE IDScheduler = " & CStr(IdScheduler))
+        iTBL = Database._TBL_Open("SELECT * FROM " & _Table.ContractSchedulerValid)
         If iTBL >= 0 Then
-            For Each dRow As DataRow In Database._TBL_DataRow(iTBL)
+            For Each dRow As DataRow In Database._TBL_DataRow(iTBL, "IDScheduler = " & CStr(IdScheduler))
                 oValid = Nothing
                 _Init(oValid)
                 _Load(oValid, dRow)
@@ -206,10 +206,10 @@ Partial Public Class CZelos
     ''' </summary>
     Private Sub _Modify(Of T As Structure)(ByVal item As T)
         Dim oItem As Object = item
-        Dim iTBL As Integer = Database._TBL_Open("SELECT * FROM " & Database._DB_CharEnclose(TableOf(GetType(T))) & " WHERE ID = " & CStr(CLng(oItem.GetType.GetField("ID").GetValue(oItem))))
+        Dim iTBL As Integer = Database._TBL_Open("SELECT * FROM " & Database._DB_CharEnclose(TableOf(GetType(T))))
         If iTBL < 0 Then Return
         Try
-            Dim vDRow() As DataRow = Database._TBL_DataRow(iTBL)
+            Dim vDRow() As DataRow = Database._TBL_DataRow(iTBL, "ID = " & CStr(CLng(oItem.GetType.GetField("ID").GetValue(oItem))))
             If vDRow.Length > 0 Then
                 CopyToRow(oItem, vDRow(0))
                 SaveTable(iTBL)

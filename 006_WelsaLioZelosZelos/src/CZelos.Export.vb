@@ -16,10 +16,11 @@ Partial Public Class CZelos
     End Function
 
     ''' <summary>
-    ''' The query of the media manager's rows with the given ids.
+    ''' The query of the media manager's rows for the given ids: all its rows, since the caller
+    ''' finds each id among them (Array.Find) and values stay out of the SQL text.
     ''' </summary>
     Private Function BuildMediaQuery(ByVal FromMediaMgr As modEnum.EnumFromMediaManager, ByVal sPrefix As String, ByVal vIDs As HashSet(Of Long)) As String
-        Return ZelosGetAreasMediaMgrTable(FromMediaMgr, sPrefix) & " WHERE ID IN (" & String.Join(",", vIDs) & ")"
+        Return ZelosGetAreasMediaMgrTable(FromMediaMgr, sPrefix)
     End Function
 
     ''' <summary>
