@@ -1,0 +1,111 @@
+Imports WelsaLio.Zelos._Zelos
+Imports WelsaLio.Zelos._Zelos.modStructure
+
+''' <summary>
+''' CZelos._Import in Cyraren mode, called as the program would call it, against an HttpListener on
+''' 127.0.0.1 that serves an area's list and its media; the schema holds the one Area row the
+''' import reads before the download. In the collection of the tests that share CDatabase's statics.
+''' </summary>
+<Collection("WelsaLio.Db")>
+Public Class ZelosImportTests
+    Implements IDisposable
+
+    Private Const AreaGuid As String = "6f1c2a34-5b6d-4e7f-8091-a2b3c4d5e6f7"
+    Private ReadOnly mSchema As String = "zelos_importtest_" & Guid.NewGuid().ToString("N").Substring(0, 12)
+    Private ReadOnly mFolder As String = Path.Combine(Path.GetTempPath(), "zelosimport-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly mListener As New System.Net.HttpListener()
+    Private ReadOnly mRequests As New List(Of String)
+    Private ReadOnly mPrefix As String
+    Private ReadOnly mServing As Task
+    Private ReadOnly zelos As New CZelos()
+
+    Public Sub New()
+        Directory.CreateDirectory(mFolder)
+        AdminExecute("CREATE DATABASE `" & mSchema & "`")
+        AdminExecute("CREATE TABLE `" & mSchema & "`.zeArea (ID INT NOT NULL PRIMARY KEY, Name VARCHAR(50) NOT NULL, CyrarenAreaId CHAR(36) NULL)")
+        AdminExecute("INSERT INTO `" & mSchema & "`.zeArea VALUES (1, 'North', '" & AreaGuid & "')")
+
+        Dim probe As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0)
+        probe.Start()
+        mPrefix = "http://127.0.0.1:" & DirectCast(probe.LocalEndpoint, System.Net.IPEndPoint).Port & "/"
+        probe.Stop()
+        mListener.Prefixes.Add(mPrefix)
+        mListener.Start()
+        mServing = Task.Run(AddressOf ServeAsync)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        zelos._CloseDB()
+        mListener.Close()
+        AdminExecute("DROP DATABASE IF EXISTS `" & mSchema & "`")
+        Directory.Delete(mFolder, True)
+    End Sub
+
+    Private Shared Function Env(name As String) As String
+        Dim value As String = Environment.GetEnvironmentVariable(name)
+        If String.IsNullOrEmpty(value) Then Throw New InvalidOperationException(name & " is not set")
+        Return value
+    End Function
+
+    Private Shared Sub AdminExecute(sql As String)
+        Using conn As New MySqlConnection(New MySqlConnectionStringBuilder With {
+            .Server = Env("ZELOS_TEST_DB_SERVER"), .UserID = Env("ZELOS_TEST_DB_USER"), .Password = Env("ZELOS_TEST_DB_PASSWORD")}.ConnectionString)
+            conn.Open()
+            Using cmd As New MySqlCommand(sql, conn)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    ' The list (any path below /api/) and one media file; every request is recorded with its key.
+    Private Async Function ServeAsync() As Task
+        Dim list As Byte() = Text.Encoding.UTF8.GetBytes(
+            "<?xml version=""1.0"" encoding=""utf-8""?><list><header><area_unique_identifier>" & AreaGuid &
+            "</area_unique_identifier><area_id>1</area_id><area_name>North</area_name></header><payload>" &
+            "<time><time_id>101</time_id><date_event>20250304</date_event><time_ms>36000000</time_ms>" &
+            "<material_id>7</material_id><material_filename>spot1.mp3</material_filename><material_title>First spot</material_title>" &
+            "<material_duration>30000</material_duration><download_url>" & mPrefix & "media/spot1.mp3</download_url>" &
+            "<category_id>3</category_id><category_name>Cars</category_name><category_extcode>C1</category_extcode>" &
+            "<order_id>55</order_id><sell_length>30000</sell_length><customer_name>Acme</customer_name>" &
+            "<transaction_id>900</transaction_id><price>12.5</price></time></payload></list>")
+        While mListener.IsListening
+            Dim context As System.Net.HttpListenerContext
+            Try
+                context = Await mListener.GetContextAsync()
+            Catch
+                Return
+            End Try
+            SyncLock mRequests
+                mRequests.Add(context.Request.HttpMethod & " " & context.Request.Url.AbsolutePath & " " & context.Request.Headers("Authorization"))
+            End SyncLock
+            Dim body As Byte() = If(context.Request.Url.AbsolutePath.StartsWith("/api/"), list, New Byte(99) {})
+            context.Response.ContentType = If(body Is list, "text/xml", "audio/mpeg")
+            context.Response.ContentLength64 = body.Length
+            If context.Request.HttpMethod <> "HEAD" Then Await context.Response.OutputStream.WriteAsync(body)
+            context.Response.Close()
+        End While
+    End Function
+
+    <Fact>
+    Public Sub CyrarenImport_RequestsTheAreaListFromTheServerPassedIn()
+        zelos._Connection = New modStructure.S_Connection With {
+            .Type = WelsaLio.Db.EnumType.MySql, .Server = Env("ZELOS_TEST_DB_SERVER"), .Schema = mSchema, .Prefix = "ze",
+            .User = Env("ZELOS_TEST_DB_USER"), .Pwd = Env("ZELOS_TEST_DB_PASSWORD"), .TimeOut = 5}
+        zelos._Table_InitName()
+        Assert.True(zelos._OpenDB(), "_OpenDB failed: " & zelos._DB._DB_Err?.Message)
+
+        Dim import As New S_Import With {
+            .Mode = modEnum.EnumImportMode.Cyraren, .IDArea = "1", .IDProduct = 1, .bIsFolder = True,
+            .FileOrFolder = mPrefix & "api/",
+            .CyrarenImport = New S_CyrarenImport With {.ApiKey = "the-key", .FutureDaysToExport = 0},
+            .Material = New S_ImportMaterial With {.Folder = mFolder}}
+        Dim dates As New List(Of Date)
+        Dim log As New List(Of String)
+        Assert.True(zelos._Import(import, dates, log), String.Join(" | ", log))
+
+        Assert.Equal("GET /api/ Bearer the-key", mRequests(0))
+        ' The list's media was queued during parsing and awaited before _Import returned.
+        Assert.True(File.Exists(Path.Combine(mFolder, "spot1.mp3")))
+    End Sub
+
+End Class
