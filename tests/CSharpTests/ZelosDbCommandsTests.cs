@@ -133,6 +133,7 @@ INSERT INTO zeTimes (ID, Time) VALUES (1, 28800000), (2, 32400000), (3, 36000000
 
             string badLog = Run(bad, "EXPORT", bad);
             string[] filesAfterBad = Directory.GetFileSystemEntries(_folder);
+            WelsaLio._Error.modError._Exception = null;
             string goodLog = Run(good, "EXPORT", good);
 
             Xunit.Assert.Contains("System.FormatException", ErrorOf(badLog));
@@ -140,8 +141,10 @@ INSERT INTO zeTimes (ID, Time) VALUES (1, 28800000), (2, 32400000), (3, 36000000
             Xunit.Assert.DoesNotContain("CZelos._Export(", badLog);
             Xunit.Assert.Equal(new[] { bad, good }.OrderBy(f => f), filesAfterBad.OrderBy(f => f));
             // _Export's own Try takes what the hidden export query leaves it; any error that does
-            // reach the log has to come from inside _Export.
+            // reach the log has to come from inside _Export. The database's last error shows the
+            // exporter under _Export got as far as its advertising types (LoadAdvTypes).
             Xunit.Assert.True(!goodLog.Contains(ErrorLine) || ErrorOf(goodLog).Contains("CZelos._Export("), goodLog);
+            Xunit.Assert.Contains(".zeAdvTypes' doesn't exist", WelsaLio._Error.modError._Exception?.Message);
         }
 
         [Xunit.Fact]
