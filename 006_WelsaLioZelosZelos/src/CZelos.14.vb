@@ -15,7 +15,7 @@ Partial Public Class CZelos
     ''' missing; otherwise it passes the column list to _DB_FieldAddModify. It returns True on
     ''' success. Only one of the two paths runs per call.
     ''' </summary>
-    Private Function EnsureStatusTable(ByRef db As CDatabase, tableName As String) As Boolean
+    Private Function EnsureStatusTable3(ByRef db As CDatabase, tableName As String) As Boolean
         Dim succeeded As Boolean = False
         Dim lst_fields As New List(Of S_DBField)
         Dim field As S_DBField
@@ -438,8 +438,8 @@ Partial Public Class CZelos
     Private Sub ReleaseSlots()
         Try
             For i As Integer = 0 To _slots.Count - 1
-                _slots(i).dje_z5TYZ4M35_ejd = Nothing
-                _slots(i).dje_z5TYZ4M35_ejd = Nothing
+                _slots(i).lstData = Nothing
+                _slots(i).lstData = Nothing
             Next
 
         Catch

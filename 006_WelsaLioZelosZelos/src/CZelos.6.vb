@@ -348,7 +348,7 @@ Partial Public Class CZelos
     ''' </summary>
     ''' <param name="tableName">表名</param>
     ''' <returns>结果</returns>
-    Private Function EnsureKeyedTable(ByRef db As CDatabase, tableName As String) As Boolean
+    Private Function EnsureKeyedTable3(ByRef db As CDatabase, tableName As String) As Boolean
         ' No default row is inserted, so the result is the create count or the column update
         ' outcome.
         Dim result As Boolean = False
@@ -409,7 +409,7 @@ Partial Public Class CZelos
         End If
         If affected > 0 Then result = True
 
-        EnsureKeyedTable = result
+        EnsureKeyedTable3 = result
         fields.Clear()
         fields = Nothing
         sb.Clear()
@@ -420,7 +420,7 @@ Partial Public Class CZelos
     ''' </summary>
     ''' <param name="tableName">表名</param>
     ''' <returns>结果</returns>
-    Private Function EnsureCounterTable(ByRef db As CDatabase, tableName As String) As Boolean
+    Private Function EnsureCounterTable5(ByRef db As CDatabase, tableName As String) As Boolean
         ' Three columns: the Int64 id and two Int32 columns that default to 0. No default row
         ' is inserted.
         Dim result As Boolean = False
@@ -465,7 +465,7 @@ Partial Public Class CZelos
         End If
         If affected > 0 Then result = True
 
-        EnsureCounterTable = result
+        EnsureCounterTable5 = result
         fields.Clear()
         fields = Nothing
         sb.Clear()

@@ -361,7 +361,7 @@ Partial Public Class CZelos
     ''' Ensures the gift record table exists with its columns. Returns True only when the step that
     ''' ran reports success.
     ''' </summary>
-    Private Function EnsureRecordTable(ByRef db As CDatabase, tableName As String) As Boolean
+    Private Function EnsureRecordTable4(ByRef db As CDatabase, tableName As String) As Boolean
         Dim table As List(Of S_DBField)
         Dim sql As String
         Dim result As Long
