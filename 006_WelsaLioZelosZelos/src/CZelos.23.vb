@@ -44,8 +44,7 @@ Partial Public Class CZelos
 				' on to the next area without parsing.
 				Try
 					Dim _Uri = New Uri(String.Format(StringTable.dje_z7KKR9JB5_ejd(2006628832), importName, areaId), UriKind.Relative)
-					' The list lies below the server address the caller passes as FileOrFolder.
-					Dim resource As New CyrarenWebResource(New Uri(New Uri(importSettings.FileOrFolder), _Uri))
+					Dim resource As New CyrarenWebResource(_Uri)
 					resource.Download(Of CyrarenXmlSynchronousStreamConsumer)(settings.ApiKey, AddressOf CreateXmlConsumer, parser, False)
 				Catch ex As Exception
 					AddImportMessage(messages, String.Format(My.Resources.strings.Import_Cyraren_DownloadException, importName, area.Name, ex.Message))
