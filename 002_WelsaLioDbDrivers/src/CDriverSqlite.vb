@@ -358,8 +358,8 @@ Public Class CDriverSqlite
         With _State.Link
             .Transaction = Nothing
             .Connection = Nothing
-            ' Forward slashes in the path become backslashes. ExtendedProperties is appended after
-            ' a comma, and Extra is appended with no separator.
+            ' Forward slashes in the path become the platform's separator. ExtendedProperties is
+            ' appended after a comma, and Extra is appended with no separator.
             .ConnectionString = String.Format(
                 "URI=file:{0};version=3;UseUTF16Encoding=True;",
                 oValue.Server.Replace("/", IO.Path.DirectorySeparatorChar)

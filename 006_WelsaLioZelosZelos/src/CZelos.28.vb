@@ -73,7 +73,7 @@ Partial Public Class CZelos
         Call Database._TBL_Close(idLog)
 
         ' Without materials the ID list would be empty, so the validity query is skipped and
-        ' MaterialValids keeps its previous value.
+        ' MaterialValidity keeps its previous value.
         If oSchedule.Materials.Count > 0 Then
             sGroupWhere = String.Empty
             For iLoop = 0 To oSchedule.Materials.Count - 1 Step 1
@@ -368,7 +368,7 @@ Partial Public Class CZelos
 #Region "Function"
     ''' <summary>
     ''' Builds a minimal schedule from just the ID, the recalculation date and the given details,
-    ''' loads its checks, and passes it to the other _TimeSeek_Sort overload with False and no log.
+    ''' loads its checks, and passes it to _ZeusLoadContractTimeMaster3 with False and no log.
     ''' </summary>
     Public Function _TimeSeek_Sort(ByVal SchedulerID As Long, ByVal dFirstDateRecalculate As Date, ByVal vSchedulerDetail As List(Of S_ContractSchedulerDetail), ByRef vContractTime() As S_ContractTime) As Boolean
         Dim oStruct As New ContractSchedule

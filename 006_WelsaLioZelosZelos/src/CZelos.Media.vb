@@ -23,8 +23,8 @@ Partial Public Class CZelos
 
     Dim drmedia As DataRow = Nothing
 
-    ' For dxReporting no media lookup runs, so drmedia stays Nothing and only schedule-row values
-    ' are used.
+    ' Without a media manager (None) no media lookup runs, so drmedia stays Nothing and only
+    ' schedule-row values are used.
     If dExportData.FromMediaMgr <> modEnum.EnumFromMediaManager.None Then
 
       Dim filter As New RowFilter()

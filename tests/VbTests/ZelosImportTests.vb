@@ -1,6 +1,3 @@
-Imports WelsaLio.Zelos._Zelos
-Imports WelsaLio.Zelos._Zelos.modStructure
-
 ''' <summary>
 ''' CZelos._Import in Cyraren mode, called as the program would call it, against the Cyraren stand-in
 ''' (stubs/CyrarenServer, started here on a folder written here), reached through CyrarenUrl and the
@@ -90,10 +87,10 @@ Public Class ZelosImportTests
         zelos._Table_InitName()
         Assert.True(zelos._OpenDB(), "_OpenDB failed: " & zelos._DB._DB_Err?.Message)
 
-        Dim import As New S_Import With {
+        Dim import As New modStructure.S_Import With {
             .Mode = modEnum.EnumImportMode.Cyraren, .IDArea = "1", .IDProduct = 1, .bIsFolder = True,
-            .CyrarenImport = New S_CyrarenImport With {.ApiKey = "the-key", .FutureDaysToExport = 0},
-            .Material = New S_ImportMaterial With {.Folder = mFolder}}
+            .CyrarenImport = New modStructure.S_CyrarenImport With {.ApiKey = "the-key", .FutureDaysToExport = 0},
+            .Material = New modStructure.S_ImportMaterial With {.Folder = mFolder}}
         Dim dates As New List(Of Date)
         Dim log As New List(Of String)
         Assert.True(zelos._Import(import, dates, log), String.Join(" | ", log))

@@ -1,5 +1,3 @@
-Imports System.Data.Common
-
 Namespace WelsaLio.Db
 ''' <summary>
 ''' One engine's definition behind CDatabase: opens the connection, runs commands and keeps the

@@ -13,17 +13,10 @@ Namespace WelsaLio.Db
         Begin
         Commit
         RollBack
-        ' The same actions under the names other callers use.
+        ' The same actions under the names CDriverSqlite uses.
         TRANSACTION_START = Begin
         TRANSACTION_COMMIT = Commit
         TRANSACTION_ROLLBACK = RollBack
-        _DB_Transaction_Begin = Begin
-        _DB_Transaction_Commit = Commit
-        _DB_Transaction_Rollback = RollBack
-        BeginTransaction = Begin
-        EndTransaction = Commit
-        t_Begin = Begin
-        t_Commit = Commit
     End Enum
 
 End Namespace

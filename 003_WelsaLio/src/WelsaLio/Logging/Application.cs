@@ -74,12 +74,14 @@ namespace WelsaLio.Logging
             var oldConfig = _baseConfiguration;
             var newConfig = oldConfig;
             if (OperatingSystem.IsWindows())
-            using (RegistryKey registryBase = RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, RegistryView.Registry64))
-            using (RegistryKey registryKey = registryBase.OpenSubKey(@"SOFTWARE\WeldaRix\" + Name))
             {
-                if (registryKey != null)
+                using (RegistryKey registryBase = RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, RegistryView.Registry64))
+                using (RegistryKey registryKey = registryBase.OpenSubKey(@"SOFTWARE\WeldaRix\" + Name))
                 {
-                    newConfig = ProviderConfiguration.FromRegistry(registryKey, oldConfig);
+                    if (registryKey != null)
+                    {
+                        newConfig = ProviderConfiguration.FromRegistry(registryKey, oldConfig);
+                    }
                 }
             }
 
