@@ -53,9 +53,9 @@ namespace WelsaLio
                     {
                         versionInfo = FileVersionInfo.GetVersionInfo(type.Module.FullyQualifiedName);
                     }
-                    else
+                    else if(Application.ExecutablePath is { } path)
                     {
-                        versionInfo = FileVersionInfo.GetVersionInfo(Application.ExecutablePath);
+                        versionInfo = FileVersionInfo.GetVersionInfo(path);
                     }
                 }
             }

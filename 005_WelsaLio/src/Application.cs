@@ -69,7 +69,7 @@ namespace WelsaLio
 
             return _mainType;
         }
-        private static FileVersionInfo GetVersionInfo()
+        private static FileVersionInfo? GetVersionInfo()
         {
             lock (_syncRoot)
             {
@@ -80,9 +80,9 @@ namespace WelsaLio
                     {
                         _versionInfo = FileVersionInfo.GetVersionInfo(mainType.Module.FullyQualifiedName);
                     }
-                    else
+                    else if (Application.ExecutablePath is { } path)
                     {
-                        _versionInfo = FileVersionInfo.GetVersionInfo(Application.ExecutablePath);
+                        _versionInfo = FileVersionInfo.GetVersionInfo(path);
                     }
                 }
             }
@@ -112,7 +112,7 @@ namespace WelsaLio
                         }
                         if (_productName == null || _productName.Length == 0)
                         {
-                            _productName = GetVersionInfo().ProductName;
+                            _productName = GetVersionInfo()?.ProductName;
                             if (_productName != null)
                             {
                                 _productName = _productName.Trim();
@@ -176,7 +176,7 @@ namespace WelsaLio
 
 						if (_productVersion == null || _productVersion.Length == 0)
 						{
-							_productVersion = GetVersionInfo().ProductVersion;
+							_productVersion = GetVersionInfo()?.ProductVersion;
 							if (_productVersion != null)
 							{
 								_productVersion = _productVersion.Trim();
