@@ -380,9 +380,10 @@ namespace WelsaLio
 
             // Joins even when already disposed, so an arriving thread still rendezvouses before
             // seeing the disposed flag and leaving with no scope.
-            TryJoinBarrier(out var current);
+            var joined = TryJoinBarrier(out var current);
             if(IsDisposed())
             {
+                if(joined) current!.RemoveParticipant();
                 return false;
             }
             

@@ -47,9 +47,10 @@ namespace WelsaLio
 		{
 			scope = default;
 			
-			TryGetBarrier(out var barrier);
+			var hasBarrier = TryGetBarrier(out var barrier);
 			if (IsDisposed())
 			{
+				if (hasBarrier) barrier.RemoveParticipant();
 				return false;
 			}
 
