@@ -28,6 +28,7 @@ public static class ConsoleUtilities
 		{
 			// The handler unsubscribes itself on the first Ctrl+C, because a second SetResult
 			// would throw.
+			args.Cancel = true;
 			Console.CancelKeyPress -= _handler;
 			_tcs.SetResult(0);
 		}
