@@ -17,7 +17,7 @@ public static class DateTimeExt
         // Output longer than 1024 characters makes TryFormat fail, which throws FormatException.
         var pool = new DataPool<char>(1024);
         var span = pool.Span;
-        var ok = dt.TryFormat(span, out written, format);
+        var ok = dt.TryFormat(span, out written, format, CultureInfo.InvariantCulture);
         // An empty result is treated as a failure too.
         if (!ok || written <= 0)
         {
