@@ -28,18 +28,18 @@ namespace WelsaLio.Extensions
             MemoryMarshal.CreateReadOnlySpan(ref Unsafe.AsRef(in data), length);
 
         /// <summary>
-        /// The byte count comes from Marshal.SizeOf, which is the marshalled size. The span is
+        /// The byte count comes from Unsafe.SizeOf, which is the managed size. The span is
         /// writable, so writes change data in place.
         /// </summary>
         public static Span<byte> ToNativeView<T>(ref this T data) where T : struct =>
-            CreateSpan(ref Unsafe.As<T, byte>(ref data), Marshal.SizeOf<T>());
+            CreateSpan(ref Unsafe.As<T, byte>(ref data), Unsafe.SizeOf<T>());
 
         /// <summary>
         /// Goes through AsRef and a writable span, so the in argument is viewed directly rather
         /// than through a copy the method makes.
         /// </summary>
         public static ReadOnlySpan<byte> ToNativeReadOnlyView<T>(in T data) where T : struct =>
-            CreateSpan(ref Unsafe.As<T, byte>(ref Unsafe.AsRef(in data)), Marshal.SizeOf<T>());
+            CreateSpan(ref Unsafe.As<T, byte>(ref Unsafe.AsRef(in data)), Unsafe.SizeOf<T>());
 
         /// <summary>
         /// Moves the data upfront, rounding up the <c>written</c> amount of elements
