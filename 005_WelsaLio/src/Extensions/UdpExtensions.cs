@@ -10,16 +10,32 @@ namespace WelsaLio.Extensions;
 
 public static class UdpExtensions
 {
+    private static int CountBytes(Encoder encoder, ReadOnlySpan<char> chars, bool flush)
+    {
+        Span<byte> scratch = stackalloc byte[256];
+        var total = 0;
+        bool completed;
+        do
+        {
+            encoder.Convert(chars, scratch, flush, out var charsUsed, out var bytesUsed, out completed);
+            total += bytesUsed;
+            chars = chars[charsUsed..];
+        } while (!chars.IsEmpty || (flush && !completed));
+        return total;
+    }
+
     private static void CopyTo(StringBuilder sb, byte[] bytes, int count, Encoding encoding)
     {
         var span = bytes.AsSpan(0, count);
         var wholeSpan = span;
+        var encoder = encoding.GetEncoder();
         foreach (var chunk in sb.GetChunks())
         {
             var span2 = chunk.Span;
-            var len = encoding.GetBytes(span2, wholeSpan);
+            var len = encoder.GetBytes(span2, wholeSpan, false);
             wholeSpan = wholeSpan[len..];
         }
+        encoder.GetBytes(ReadOnlySpan<char>.Empty, wholeSpan, true);
     }
     
     private static int SendCore(UdpClient client, StringBuilder message, Encoding encoding)
@@ -29,10 +45,12 @@ public static class UdpExtensions
         ArgumentNullException.ThrowIfNull(encoding);
 
         var byteCount = 0;
+        var counter = encoding.GetEncoder();
         foreach (var mk in message.GetChunks())
         {
-            byteCount += encoding.GetByteCount(mk.Span);
+            byteCount += CountBytes(counter, mk.Span, false);
         }
+        byteCount += CountBytes(counter, ReadOnlySpan<char>.Empty, true);
         var bytes = ArrayPool<byte>.Shared.Rent(byteCount);
         try
         {
@@ -52,10 +70,12 @@ public static class UdpExtensions
         ArgumentNullException.ThrowIfNull(encoding);
 
         var byteCount = 0;
+        var counter = encoding.GetEncoder();
         foreach (var mk in message.GetChunks())
         {
-            byteCount += encoding.GetByteCount(mk.Span);
+            byteCount += CountBytes(counter, mk.Span, false);
         }
+        byteCount += CountBytes(counter, ReadOnlySpan<char>.Empty, true);
         var bytes = ArrayPool<byte>.Shared.Rent(byteCount);
         try
         {
