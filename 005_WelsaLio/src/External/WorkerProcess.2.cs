@@ -112,7 +112,7 @@ namespace WelsaLio.External
             }
 
             // _should_ not be replaced twice.
-            _ = _exitWaitRegistered!.Unregister(null);
+            _ = _exitWaitRegistered?.Unregister(null);
         }
 
         private void ExitCompletionContinuation(Task<int> t)
@@ -158,7 +158,7 @@ namespace WelsaLio.External
             _started?.Invoke(this, EventArgs.Empty);
             // Runs on the default scheduler so Exited handlers never run on the caller's
             // synchronization context.
-            _ = _exitCompletionSource.Task.ContinueWith(
+            EnsureExitCompletion = _exitCompletionSource.Task.ContinueWith(
                 _exitCompletionContinuation,
                 TaskScheduler.Default);
         }
