@@ -15,7 +15,7 @@ internal sealed class PipeAsyncResult : IAsyncResult
     /// </summary>
     public PipeAsyncResult(PipeMessage pm, PipeStream ps, AsyncCallback callback, object state)
     {
-        mRead = true;
+        mRead = false;
         mMessage = pm;
         mStream = null;
         mUserPipeStream = ps;
@@ -32,6 +32,7 @@ internal sealed class PipeAsyncResult : IAsyncResult
     public PipeAsyncResult(PipeStream ps, AsyncCallback callback, object state)
     {
         mUserPipeStream = ps;
+        mRead = true;
         mStream = new MemoryStream(1024);
         mUserCallback = callback;
         mCompletionCallback = OnAsyncComplete;
