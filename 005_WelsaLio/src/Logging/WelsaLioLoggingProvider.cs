@@ -30,11 +30,11 @@ public class WelsaLioLoggingProvider : ILoggerProvider, ISupportExternalScope {
     var p = new WelsaLioLoggingProvider();
     p._semaphore = new SemaphoreSlim(1);
     var connection = new NamedPipeClientStream(
-      ".", $"WelsaLioLog.{load}{verify}", PipeDirection.Out, PipeOptions.WriteThrough | PipeOptions.Asynchronous);
+      ".", $"WelsaLioLog.{load}{verify}", verifyConnect ? PipeDirection.InOut : PipeDirection.Out, PipeOptions.WriteThrough | PipeOptions.Asynchronous);
     p._balanceLogsStream = new MessagePipeStream<NamedPipeClientStream>(connection);
 
     connection = new(
-      ".", $"WelsaLioLog.INTERNAL{verify}", PipeDirection.Out, PipeOptions.WriteThrough | PipeOptions.Asynchronous);
+      ".", $"WelsaLioLog.INTERNAL{verify}", verifyConnect ? PipeDirection.InOut : PipeDirection.Out, PipeOptions.WriteThrough | PipeOptions.Asynchronous);
     p._internalLogsStream = new MessagePipeStream<NamedPipeClientStream>(connection);
 
     // Without a timeout, each connect waits until its server pipe exists.
