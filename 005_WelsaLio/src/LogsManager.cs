@@ -21,10 +21,11 @@ public static class LogsManager
             while (await logFilesEnumerator.MoveNextAsync().ConfigureAwait(false))
             {
                 var fileName = logFilesEnumerator.Current;
-                var fullPath = Path.Combine(fileName, fileName);
+                var fullPath = Path.Combine(logFilesEnumerator.BaseFolder, fileName);
                 try
                 {
                     logger.Info($"Deleting {fullPath}");
+                    File.Delete(fullPath);
                     deletedCount++;
                 }
                 catch (Exception e)
@@ -53,7 +54,7 @@ public static class LogsManager
             while (logFilesEnumerator.MoveNext())
             {
                 var fileName = logFilesEnumerator.Current;
-                var fullPath = Path.Combine(fileName, fileName);
+                var fullPath = Path.Combine(logFilesEnumerator.BaseFolder, fileName);
                 try
                 {
                     File.Delete(fullPath);

@@ -16,6 +16,21 @@ namespace WelsaLio.Tests
             }
         }
 
+        private sealed class FolderLogFiles : LogFilesEnumerator
+        {
+            private readonly IEnumerator<string> _files;
+
+            public FolderLogFiles(string folder) : base(folder) =>
+                _files = Directory.EnumerateFiles(folder).ToList().GetEnumerator();
+
+            public override string Current => _files.Current;
+            public override void Dispose() { }
+            public override bool MoveNext() => _files.MoveNext();
+            public override void Reset() { }
+            public override ValueTask DisposeAsync() => ValueTask.CompletedTask;
+            public override ValueTask<bool> MoveNextAsync() => ValueTask.FromResult(_files.MoveNext());
+        }
+
         [Xunit.Fact]
         public void PooledStringBuilderAndListComeBackCleared()
         {
@@ -83,6 +98,25 @@ namespace WelsaLio.Tests
                 Xunit.Assert.True(_File.modFile._Delete(Path.Combine(folder, "gone.txt")));
                 _File.modFile._List(_Folder.modFolder._BackslashAdd(folder) + "*.txt", ref files);
                 Xunit.Assert.Equal("b.txt", Path.GetFileName(Xunit.Assert.Single(files)));
+            }
+            finally
+            {
+                Directory.Delete(folder, true);
+            }
+        }
+
+        [Xunit.Fact]
+        public async Task DeleteLogsAsyncDeletesTheEnumeratedFiles()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), "welsalio-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            try
+            {
+                File.WriteAllText(Path.Combine(folder, "20260101.txt"), "old");
+
+                await LogsManager.DeleteLogsAsync(new FolderLogFiles(folder), Microsoft.Extensions.Logging.Abstractions.NullLogger.Instance);
+
+                Xunit.Assert.Empty(Directory.EnumerateFiles(folder));
             }
             finally
             {
