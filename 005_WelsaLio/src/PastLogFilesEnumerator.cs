@@ -124,6 +124,13 @@ public sealed class PastLogFilesEnumerator : LogFilesEnumerator
                 if (appendComputer && !string.IsNullOrEmpty(_computerName))
                     directory = Path.Combine(directory, _computerName);
 
+                if (!Directory.Exists(directory))
+                {
+                    if (appendComputer)
+                        TryEnumerateFiles(directory, _logger!);
+                    continue;
+                }
+
                 foreach (var month in Directory.EnumerateFiles(directory, "*" + Extension,
                              SearchOption.TopDirectoryOnly))
                 {
