@@ -76,7 +76,7 @@ public readonly ref struct StringView
 	public override string ToString()
 	{
         // A view covering the whole string returns that string instead of allocating a substring.
-        if (this.Length == this._value.Length)
+        if (this._value != null && this.Length == this._value.Length)
             return this.Value;
         if (this.Length > 0)
         {
