@@ -29,11 +29,11 @@ namespace WelsaLio._Drive
                         var buffer = new System.Text.StringBuilder(259);
                         int status;
                         int size = buffer.Capacity;
-                        status = WNetGetConnection(root, buffer, ref size);
+                        status = WNetGetConnection(root.TrimEnd(System.IO.Path.DirectorySeparatorChar), buffer, ref size);
                         // Only a zero status means the buffer holds the share name.
                         if (status == 0)
                         {
-                            result = buffer.ToString();
+                            result = buffer.ToString() + Drive.Substring(root.Length - 1);
                         }
                     }
                 }
