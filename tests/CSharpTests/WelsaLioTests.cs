@@ -123,5 +123,24 @@ namespace WelsaLio.Tests
                 Directory.Delete(folder, true);
             }
         }
+
+        [Xunit.Fact]
+        public void ModFileMoveOntoItselfKeepsTheFileAndExtensionSkipsDotsInFolders()
+        {
+            string file = Path.Combine(Path.GetTempPath(), "welsalio-" + Guid.NewGuid().ToString("N") + ".txt");
+            File.WriteAllText(file, "kept");
+            try
+            {
+                _File.modFile._Move(file, file);
+                Xunit.Assert.Equal("kept", File.ReadAllText(file));
+            }
+            finally
+            {
+                File.Delete(file);
+            }
+
+            Xunit.Assert.Equal(string.Empty, _File.modFile._GetExtension(Path.Combine("logs", "v1.2", "README")));
+            Xunit.Assert.Equal(".txt", _File.modFile._GetExtension(Path.Combine("logs", "v1.2", "notes.txt")));
+        }
     }
 }

@@ -279,7 +279,7 @@ namespace WelsaLio._File
                     if (File.IndexOf(@"\") >= 0 | File.IndexOf(@"/") >= 0)
                     {
                         MyIndex = File.LastIndexOf(".");
-                        if (MyIndex >= 0)
+                        if (MyIndex > Math.Max(File.LastIndexOf(@"\"), File.LastIndexOf(@"/")))
                             ReturnValue = File.Substring(MyIndex);
                     }
                     else
@@ -392,9 +392,10 @@ namespace WelsaLio._File
         public static bool _Move(string Source, string Target, long TimeOut)
         {
             bool ReturnValue = false;
-            // The target is deleted before the source is checked. A missing source therefore still
-            // removes an existing target and returns false.
-            _Delete(Target, TimeOut);
+            // The target, unless it names the source, is deleted before the source is checked. A
+            // missing source therefore still removes an existing target and returns false.
+            if (string.Compare(Source, Target, true) != 0)
+                _Delete(Target, TimeOut);
             if (_Exist(Source, TimeOut))
             {
                 modError._Exception = null;
@@ -422,9 +423,10 @@ namespace WelsaLio._File
            string Target, long TimeOut, UIOption showUI, UICancelOption onUserCancel)
         {
             bool ReturnValue = false;
-            // This follows the same order as _Move: delete the target, check the source, then move
-            // with File.Move. showUI and onUserCancel are not read here.
-            _Delete(Target, TimeOut);
+            // This follows the same order as _Move: delete the target unless it names the source,
+            // check the source, then move with File.Move. showUI and onUserCancel are not read here.
+            if (string.Compare(Source, Target, true) != 0)
+                _Delete(Target, TimeOut);
             if (_Exist(Source, TimeOut))
             {
                 modError._Exception = null;
