@@ -427,10 +427,10 @@ public class CMediaImport : IDisposable
             // The search runs on an upper-cased copy, so the name is matched whatever its case,
             // and the index is then used on the original text.
             index = builder.ToString().ToUpper().IndexOf(dje_zWKFPEFT3KXN6CT5BNVVCHZ5CHKSEKJHW4A_ejd.dje_zCR3SSN5U_ejd(1128904015));
-            // The FFmpeg folder is put in front of the executable name only when a character comes
-            // before the match and that character is not a backslash. A backslash there means the
+            // The FFmpeg folder is put in front of the executable name when the match starts the
+            // command, or when the character before it is not a backslash. A backslash there means the
             // command already carries a folder.
-            if (index > 0 && builder.ToString()[index - 1] != '\\')
+            if (index == 0 || (index > 0 && builder.ToString()[index - 1] != '\\'))
             {
                 builder.Remove(index, 10);
                 _ = builder.Insert(index, System.IO.Path.Combine(_FFMPEG_Path, dje_zWKFPEFT3KXN6CT5BNVVCHZ5CHKSEKJHW4A_ejd.dje_zCR3SSN5U_ejd(1128904015)));
