@@ -125,25 +125,20 @@ namespace WelsaLio._Sync
                     {
                         try
                         {
-                            index = FindIndex(Key);
-                            if (index >= 0)
+                            // Every path takes the global flag first, so no other thread can read,
+                            // update or grow the table meanwhile.
+                            if (Interlocked.Exchange(ref mState.LockFlag, 1) == 0)
                             {
-                                // An existing key is guarded only by its own entry flag, so
-                                // different keys can be handled at the same time.
-                                if (Interlocked.Exchange(ref mEntries[index].LockFlag, 1) == 0)
+                                entered = true;
+                                globalLocked = true;
+                                index = FindIndex(Key);
+                                if (index >= 0)
                                 {
-                                    entered = true;
-                                    entryLocked = true;
-                                }
-                            }
-                            else
-                            {
-                                // A new key grows the array, so this path takes the global flag to
-                                // keep other threads from reading or growing the table meanwhile.
-                                if (Interlocked.Exchange(ref mState.LockFlag, 1) == 0)
-                                {
-                                    entered = true;
-                                    globalLocked = true;
+                                    // An existing key also takes its own entry flag.
+                                    if (Interlocked.Exchange(ref mEntries[index].LockFlag, 1) == 0)
+                                    {
+                                        entryLocked = true;
+                                    }
                                 }
                             }
                         }
@@ -225,13 +220,13 @@ namespace WelsaLio._Sync
 
                         // Both flags are released before leaving or retrying, so the next poll, or
                         // _Unlock, can get in.
-                        if (globalLocked)
-                        {
-                            Interlocked.Exchange(ref mState.LockFlag, 0);
-                        }
                         if (entryLocked)
                         {
                             Interlocked.Exchange(ref mEntries[index].LockFlag, 0);
+                        }
+                        if (globalLocked)
+                        {
+                            Interlocked.Exchange(ref mState.LockFlag, 0);
                         }
                         if (acquired)
                         {
@@ -241,12 +236,8 @@ namespace WelsaLio._Sync
                 }
                 else
                 {
-                    // While an unlock is pending, the global flag is cleared here so the waiting
-                    // _Unlock loop can go on.
-                    if (Interlocked.Read(ref mState.LockFlag) == 1)
-                    {
-                        Interlocked.Exchange(ref mState.LockFlag, 0);
-                    }
+                    // While an unlock is pending, this caller only waits; the holder of the global
+                    // flag releases it itself.
                 }
                 // Polls every 5 ms, so wait times are measured only to about this step.
                 Thread.Sleep(5);
@@ -259,7 +250,7 @@ namespace WelsaLio._Sync
             Interlocked.Exchange(ref mState.UnlockRequest, 1);
             while (true)
             {
-                if (Interlocked.Read(ref mState.LockFlag) == 0)
+                if (Interlocked.CompareExchange(ref mState.LockFlag, 1, 0) == 0)
                 {
                     try
                     {
@@ -282,11 +273,12 @@ namespace WelsaLio._Sync
                     catch (Exception ex)
                     {
                     }
+                    Interlocked.Exchange(ref mState.LockFlag, 0);
                     break;
                 }
                 else
                 {
-                    // Waits for the thread holding the global flag to finish growing the table.
+                    // Waits for the thread holding the global flag to finish.
                     Thread.Sleep(3);
                 }
             }
