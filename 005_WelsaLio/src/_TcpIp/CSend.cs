@@ -258,12 +258,16 @@ namespace WelsaLio._TcpIp
         {
             try
             {
-                // This constructor blocks until the connection is made or fails. TimeOut does not
+                // Connecting blocks until the connection is made or fails. TimeOut does not
                 // bound it and is only used as SendTimeout below.
-                mState.Client = new TcpClient(mState.Remote.Address, mState.Remote.Port);
-
                 if (mState.ReuseAddress)
-                    mState.Client.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.IpTimeToLive, 1);
+                {
+                    mState.Client = new TcpClient();
+                    mState.Client.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, true);
+                    mState.Client.Connect(mState.Remote.Address, mState.Remote.Port);
+                }
+                else
+                    mState.Client = new TcpClient(mState.Remote.Address, mState.Remote.Port);
 
                 // IsConnected is set as soon as the socket opens, but _Status becomes Connected
                 // only after the _evConnect handlers return. A _Send made inside _evConnect is
@@ -355,7 +359,9 @@ namespace WelsaLio._TcpIp
                     catch (Exception) { }
                 }
 
-                if (mState.IsConnected)
+                if (nRead == 0)
+                    _Disconnect();
+                else if (mState.IsConnected)
                 {
                     try
                     {
@@ -535,7 +541,7 @@ namespace WelsaLio._TcpIp
         {
             try
             {
-                if (mConnectWorker.oThread != null && mConnectWorker.oThread.IsAlive)
+                if (mConnectWorker.oThread != null && mConnectWorker.oThread.IsAlive && mConnectWorker.oThread != Thread.CurrentThread)
                     mConnectWorker.oThread.Abort();
             }
             catch (Exception) { }
@@ -546,7 +552,8 @@ namespace WelsaLio._TcpIp
         {
             try
             {
-                mState.Queue.Add(Message);
+                lock (mState.Queue)
+                    mState.Queue.Add(Message);
             }
             catch (Exception) { }
         }
@@ -597,7 +604,8 @@ namespace WelsaLio._TcpIp
         {
             try
             {
-                mState.Queue.RemoveAt(0);
+                lock (mState.Queue)
+                    mState.Queue.RemoveAt(0);
             }
             catch (Exception) { }
         }
