@@ -79,7 +79,7 @@ internal sealed class WorkerProcessWatcher : System.IDisposable
             exitCompletion.TrySetException(new System.TimeoutException());
         }
 
-        registeredWait.Unregister(null);
+        registeredWait?.Unregister(null);
     }
 
     private void OnExitCompleted(System.Threading.Tasks.Task<int> exitCodeTask)
@@ -119,7 +119,7 @@ internal sealed class WorkerProcessWatcher : System.IDisposable
         startedHandlers?.Invoke(this, System.EventArgs.Empty);
         // Runs on the default thread-pool scheduler, so WorkerExited handlers never run on the
         // caller's thread; an exit before this line still triggers the continuation.
-        exitCompletion.Task.ContinueWith(exitContinuation, System.Threading.Tasks.TaskScheduler.Default);
+        ExitTask = exitCompletion.Task.ContinueWith(exitContinuation, System.Threading.Tasks.TaskScheduler.Default);
     }
 
     public void CloseMainWindow()
