@@ -98,7 +98,7 @@ namespace WelsaLio._File
                         vThread.Abort();
                     }
                 }
-                catch (Exception X90CBEF76_C9F3_404C_B9B0_4FEFEB78FC66Rsc)
+                catch (Exception)
                 {
                 }
                 vThread = null;
@@ -117,7 +117,7 @@ namespace WelsaLio._File
             {
                 bExist = System.IO.File.Exists(File);
             }
-            catch (Exception XEF92D8EF_B427_4B57_9FF3_5E6AB7E5D575Rsc)
+            catch (Exception)
             {
                 bExist = false;
             }
@@ -186,9 +186,9 @@ namespace WelsaLio._File
             {
                 FileSize = new FileInfo(File).Length;
             }
-            catch (Exception X97E85714_031E_4700_8F8E_1A2302773E35RsC)
+            catch (Exception ex)
             {
-                modError._Exception = X97E85714_031E_4700_8F8E_1A2302773E35RsC;
+                modError._Exception = ex;
             }
         }
 
@@ -215,7 +215,7 @@ namespace WelsaLio._File
                 iProcess.Close();
                 ReturnValue = ExitCode == 0;
             }
-            catch (Exception X96D44A1A_2159_4960_A288_33846C991B7B)
+            catch (Exception)
             {
             }
             try
@@ -223,7 +223,7 @@ namespace WelsaLio._File
                 if (iProcess != null)
                     iProcess.Dispose();
             }
-            catch (Exception X3E29D0D9_FD9E_4F82_B2D2_20C7858BC301)
+            catch (Exception)
             {
             }
             return ReturnValue;
@@ -247,7 +247,7 @@ namespace WelsaLio._File
                 iProcess.Close();
                 ReturnValue = true;
             }
-            catch (Exception XB02087DF_1BB7_4BE8_9797_7DF3CD60EDCD)
+            catch (Exception)
             {
             }
             try
@@ -255,7 +255,7 @@ namespace WelsaLio._File
                 if (iProcess != null)
                     iProcess.Dispose();
             }
-            catch (Exception X4DD66241_9B48_4D1E_BCD6_A14F83A5DEC4)
+            catch (Exception)
             {
             }
             return ReturnValue;
@@ -285,7 +285,7 @@ namespace WelsaLio._File
                     else
                         ReturnValue = Path.GetExtension(File);
                 }
-                catch (Exception X5CEB7CA4_733C_408C_B83A_DA599A56C61B)
+                catch (Exception)
                 {
                 } // ojo no modificar las barras, verificado funciona bien
             }
@@ -315,7 +315,7 @@ namespace WelsaLio._File
                         ReturnValue = WelsaLio._Folder.modFolder._BackslashAdd(Path.GetDirectoryName(File));
                 }
 
-                catch (Exception X86F27B85_6BD4_41B7_A480_C4FDC50E4C5B)
+                catch (Exception)
                 {
                 } // ojo no modificar las barras, verificado funciona bien
             }
@@ -361,7 +361,7 @@ namespace WelsaLio._File
                     else
                         ReturnValue = Path.GetFileNameWithoutExtension(File);
                 }
-                catch (Exception X91E681A7_7D8C_4C34_881B_8E3FE6F8658FRsC)
+                catch (Exception)
                 {
                 } // ojo no modificar las barras, verificado funciona bien
             }
@@ -404,9 +404,9 @@ namespace WelsaLio._File
                     System.IO.File.Move(Source, Target);
                     ReturnValue = true;
                 }
-                catch (Exception X7548805C_C730_41E4_81C1_C0AC4FC14B29RsC)
+                catch (Exception ex)
                 {
-                    modError._Exception = X7548805C_C730_41E4_81C1_C0AC4FC14B29RsC;
+                    modError._Exception = ex;
                     ReturnValue = false;
                 }
             }
@@ -435,9 +435,9 @@ namespace WelsaLio._File
                     System.IO.File.Move(Source, Target);
                     ReturnValue = true;
                 }
-                catch (Exception X7758D06F_C74E_4D16_993C_B29CEBC2E995RsC)
+                catch (Exception ex)
                 {
-                    modError._Exception = X7758D06F_C74E_4D16_993C_B29CEBC2E995RsC;
+                    modError._Exception = ex;
                     ReturnValue = false;
                 }
             }
@@ -491,7 +491,7 @@ namespace WelsaLio._File
                     vArray2 = Directory.GetFiles(modFile._GetFolder(File), modFile._GetFileName(File), System.IO.SearchOption.TopDirectoryOnly);
                 vList.AddRange(vArray2);
             }
-            catch (Exception X59A166D9_5279_409E_855C_3219BE1B2BEDRsC)
+            catch (Exception)
             {
             }
             vArray2 = null;
@@ -596,20 +596,18 @@ namespace WelsaLio._File
         [Obsolete("Abort thread is not supported on .NetCore")]
         public static void _DateTime_Size(string File, ref long Size, ref DateTime dDateTime, EnumFileDateTime Type, long TimeOut)
         {
-            string X77656D39_FFA1_4F12_A114_63191242919eRSC;
             // This overload checks existence with the 1500 ms default rather than TimeOut.
             if (_Exist(File))
             {
                 Size = _SizeWithoutCheck(File, TimeOut);
                 // The formatted string is discarded; only the ref date is wanted here.
-                X77656D39_FFA1_4F12_A114_63191242919eRSC = _DateTime(File, Type, ref dDateTime, TimeOut);
+                _ = _DateTime(File, Type, ref dDateTime, TimeOut);
             }
             else
             {
                 Size = 0L;
                 dDateTime = default(DateTime);
             }
-            X77656D39_FFA1_4F12_A114_63191242919eRSC = null;
         }
 
 
@@ -740,7 +738,7 @@ namespace WelsaLio._File
                 // stays empty and the list keeps the incoming date.
                 StringBuilder.AppendFormat("{0} {1}", dDateTime.ToString(@"yyyyMMdd"), dDateTime.ToString("HHmmssfffffff"));
             }
-            catch (Exception XF1AA380D_8C96_44F4_A9AF_D1B1E1D0A052)
+            catch (Exception)
             {
             }
             sDateTime = StringBuilder.ToString();
@@ -768,10 +766,10 @@ namespace WelsaLio._File
                 {
                     System.IO.File.Delete(File);
                 }
-                catch (Exception X7FDC5F69_4F7A_458D_AEC9_01FE6525EDF5RsC)
+                catch (Exception ex)
                 {
                     ReturnValue = false;
-                    modError._Exception = X7FDC5F69_4F7A_458D_AEC9_01FE6525EDF5RsC;
+                    modError._Exception = ex;
                 }
             }
             return ReturnValue;
@@ -808,8 +806,8 @@ namespace WelsaLio._File
             // "{yyyy}". "yyy" has no offset case, so "{yyy+1}" is replaced but does not move the
             // date.
             vArray = new string[] { "yyyy", "yyy", "yy", "MMMM", "MMM", "MM", "M", "dddd", "ddd", "dd", "d", "HH", "H", "mm", "m", "ss", "s", "DDDD", "dDD", "DD", "DDD" };
-            vPosition = new string[vArray.Length - 1 + 1];
-            vOrder = new int[vArray.Length - 1 + 1];
+            vPosition = new string[vArray.Length];
+            vOrder = new int[vArray.Length];
             MyMax = -1;
             try
             {
@@ -915,7 +913,7 @@ namespace WelsaLio._File
                     }
                 }
             }
-            catch (Exception X95C61A0A_8BCA_4615_9B5B_D15B648C1DB9)
+            catch (Exception)
             {
             }
 
@@ -984,7 +982,7 @@ namespace WelsaLio._File
                     }
                 }
             }
-            catch (Exception X6C74ECB1_6CD3_4247_8DC6_34F9CC52772DRsC)
+            catch (Exception)
             {
             }
             vArray = null;
@@ -1022,9 +1020,9 @@ namespace WelsaLio._File
                     {
                         BinaryReader = new BinaryReader(FileReader);
                     }
-                    catch (Exception X1116EEB7_EC02_4177_9006_1142210E3C84RsC)
+                    catch (Exception ex)
                     {
-                        modError._Exception = X1116EEB7_EC02_4177_9006_1142210E3C84RsC;
+                        modError._Exception = ex;
                     }
                     if (BinaryReader != null)
                     {
@@ -1034,7 +1032,7 @@ namespace WelsaLio._File
                             // missing it keeps whatever the caller passed in.
                             vBytes = null;
                         }
-                        catch (Exception X1FD8266D_E100_46B5_B582_219111989EE9)
+                        catch (Exception)
                         {
                         }
                         try
@@ -1049,17 +1047,17 @@ namespace WelsaLio._File
                                 vBytes = Array.Empty<byte>();
                             ReturnValue = true;
                         }
-                        catch (Exception X1C44DA4A_4813_47ED_9838_6EA463C9FAFBRsC)
+                        catch (Exception ex)
                         {
-                            modError._Exception = X1C44DA4A_4813_47ED_9838_6EA463C9FAFBRsC;
+                            modError._Exception = ex;
                         }
                         BinaryReader.Close();
                     }
                     FileReader.Close();
                 }
-                catch (Exception X7F164E36_6011_495A_918F_87AD7C625BE3RsC)
+                catch (Exception ex)
                 {
-                    modError._Exception = X7F164E36_6011_495A_918F_87AD7C625BE3RsC;
+                    modError._Exception = ex;
                 }
             }
             return ReturnValue;
@@ -1114,9 +1112,9 @@ namespace WelsaLio._File
                         {
                             BinaryReader = new StreamReader(FileReader, oEncoding);
                         }
-                        catch (Exception X634764A3_CFA9_446B_BEEC_31712A951C3DRsC)
+                        catch (Exception ex)
                         {
-                            modError._Exception = X634764A3_CFA9_446B_BEEC_31712A951C3DRsC;
+                            modError._Exception = ex;
                         }
                         if (BinaryReader is object)
                         {
@@ -1125,22 +1123,22 @@ namespace WelsaLio._File
                                 value = BinaryReader.ReadToEnd();
                                 ReturnValue = true;
                             }
-                            catch (Exception X3E19C35D_AB7E_4C9E_BADA_00320000C2FDRsC)
+                            catch (Exception ex)
                             {
-                                modError._Exception = X3E19C35D_AB7E_4C9E_BADA_00320000C2FDRsC;
+                                modError._Exception = ex;
                             }
                             BinaryReader.Close();
                         }
                         FileReader.Close();
                     }
-                    catch (Exception X956FE41E_4248_468F_95A8_2A110E9B4C35RsC)
+                    catch (Exception ex)
                     {
-                        modError._Exception = X956FE41E_4248_468F_95A8_2A110E9B4C35RsC;
+                        modError._Exception = ex;
                     }
                 }
-                catch (Exception X79CAABAB_BFAE_4115_A1B4_100F02955D0ERsC)
+                catch (Exception ex)
                 {
-                    modError._Exception = X79CAABAB_BFAE_4115_A1B4_100F02955D0ERsC;
+                    modError._Exception = ex;
                 }
                 if (bEncoding)
                     oEncoding = null;
@@ -1175,9 +1173,9 @@ namespace WelsaLio._File
                         System.IO.File.Copy(Source, Target);
                         ReturnValue = true;
                     }
-                    catch (Exception X83C2CDFD_9F19_46BB_BD06_B28B130404B0RsC)
+                    catch (Exception ex)
                     {
-                        modError._Exception = X83C2CDFD_9F19_46BB_BD06_B28B130404B0RsC;
+                        modError._Exception = ex;
                         ReturnValue = false;
                     }
                 }
@@ -1215,20 +1213,20 @@ namespace WelsaLio._File
                         writerFile.Write(vBytes, 0, MyLength);
                         ReturnValue = true;
                     }
-                    catch (Exception X6E3E2040_E18D_4FA6_82C0_E33667FA3587RsC)
+                    catch (Exception ex)
                     {
-                        modError._Exception = X6E3E2040_E18D_4FA6_82C0_E33667FA3587RsC;
+                        modError._Exception = ex;
                     }
                     writerFile.Close();
                 }
-                catch (Exception XD5FADEBD_B72F_4F8F_9A09_215D69CEC0CCRsC)
+                catch (Exception ex)
                 {
-                    modError._Exception = XD5FADEBD_B72F_4F8F_9A09_215D69CEC0CCRsC;
+                    modError._Exception = ex;
                 }
             }
-            catch (Exception XF4EF9B50_5D43_4BB5_91D6_2894D65ABB85)
+            catch (Exception ex)
             {
-                modError._Exception = XF4EF9B50_5D43_4BB5_91D6_2894D65ABB85;
+                modError._Exception = ex;
             }
             return ReturnValue;
         }
