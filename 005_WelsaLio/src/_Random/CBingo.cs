@@ -107,7 +107,7 @@ namespace WelsaLio._Random
                         // position.
                         if (vTempList.Count > 0)
                         {
-                            var vTempBuf = new bool[vList.Count - 1 + 1];
+                            var vTempBuf = new bool[vList.Count];
                             for (var i = 0; i <= vTempList.Count - 1; ++i)
                             {
                                 // A drawn value keeps its mark only if it is still in the new

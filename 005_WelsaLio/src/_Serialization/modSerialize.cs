@@ -71,7 +71,7 @@ namespace WelsaLio._Serialization
                 reader = new XmlTextReader(stringReader);
                 reader.XmlResolver = null;
 
-                oObj = (object)serializer.Deserialize(reader);
+                oObj = serializer.Deserialize(reader);
             }
             catch (Exception ex)
             {
@@ -142,7 +142,7 @@ namespace WelsaLio._Serialization
             {
                 formattor = new BinaryFormatter();
                 ms = new MemoryStream(vArray); //将MemoryStream实例化,是序列化的反向过程.可以将Byte类型的数组转化成MemoryStream类型
-                oObj = (object)formattor.Deserialize(ms);
+                oObj = formattor.Deserialize(ms);
             }
             catch (Exception ex)
             {
@@ -175,7 +175,7 @@ namespace WelsaLio._Serialization
                 pt = Marshal.AllocHGlobal(size);
                 //将结构体拷到分配好的内存空间
                 Marshal.StructureToPtr(oObj, pt, false);
-                vTmp = new byte[size - 1 + 1];
+                vTmp = new byte[size];
                 Marshal.Copy(pt, vTmp, 0, size);
                 //释放内存空间
                 Marshal.FreeHGlobal(pt);

@@ -341,7 +341,7 @@ namespace WelsaLio._TcpIp
                             oData.Value = string.Empty;
                             // The length equals nRead. For example, 5 bytes read give a 5-byte
                             // array copied from the start of the buffer.
-                            oData.vArray = new byte[nRead - 1 + 1];
+                            oData.vArray = new byte[nRead];
                             Array.Copy(mState.Buffer, oData.vArray, oData.vArray.Length);
                         }
                         else
