@@ -298,7 +298,7 @@ Partial Public Class CZelos
                                     th.Current.IsInserted = False
 
                                     Array.Resize(tCZelos_ScheduleList_Sort, 0)
-                                    Array.Resize(tCZelos_ScheduleList_Sort, tInsList.Count - 1 + 1)
+                                    Array.Resize(tCZelos_ScheduleList_Sort, tInsList.Count)
                                     For th.EntryIndex = 0 To tInsList.Count - 1
                                         tCZelos_ScheduleList_Sort(th.EntryIndex).Entry = tInsList(th.EntryIndex)
                                         tCZelos_ScheduleList_Sort(th.EntryIndex).Order = th.EntryIndex + 1
@@ -454,7 +454,7 @@ Partial Public Class CZelos
 
 
                                     Array.Resize(tCZelos_ScheduleList_Sort, 0)
-                                    Array.Resize(tCZelos_ScheduleList_Sort, tInsList.Count - 1 + 1)
+                                    Array.Resize(tCZelos_ScheduleList_Sort, tInsList.Count)
                                     For th.EntryIndex = 0 To tInsList.Count - 1
                                         tCZelos_ScheduleList_Sort(th.EntryIndex).Entry = tInsList(th.EntryIndex)
                                         tCZelos_ScheduleList_Sort(th.EntryIndex).Order = th.EntryIndex + 1
