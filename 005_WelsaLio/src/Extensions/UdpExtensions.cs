@@ -24,6 +24,21 @@ public static class UdpExtensions
         return total;
     }
 
+    /// <summary>
+    /// One encoder walks all chunks, so a surrogate pair split between two chunks is counted as
+    /// the copy encodes it.
+    /// </summary>
+    private static int CountBytes(StringBuilder message, Encoding encoding)
+    {
+        var encoder = encoding.GetEncoder();
+        var byteCount = 0;
+        foreach (var chunk in message.GetChunks())
+        {
+            byteCount += CountBytes(encoder, chunk.Span, false);
+        }
+        return byteCount + CountBytes(encoder, ReadOnlySpan<char>.Empty, true);
+    }
+
     private static void CopyTo(StringBuilder sb, byte[] bytes, int count, Encoding encoding)
     {
         var span = bytes.AsSpan(0, count);
@@ -44,13 +59,7 @@ public static class UdpExtensions
         ArgumentNullException.ThrowIfNull(message);
         ArgumentNullException.ThrowIfNull(encoding);
 
-        var byteCount = 0;
-        var counter = encoding.GetEncoder();
-        foreach (var mk in message.GetChunks())
-        {
-            byteCount += CountBytes(counter, mk.Span, false);
-        }
-        byteCount += CountBytes(counter, ReadOnlySpan<char>.Empty, true);
+        var byteCount = CountBytes(message, encoding);
         var bytes = ArrayPool<byte>.Shared.Rent(byteCount);
         try
         {
@@ -69,13 +78,7 @@ public static class UdpExtensions
         ArgumentNullException.ThrowIfNull(message);
         ArgumentNullException.ThrowIfNull(encoding);
 
-        var byteCount = 0;
-        var counter = encoding.GetEncoder();
-        foreach (var mk in message.GetChunks())
-        {
-            byteCount += CountBytes(counter, mk.Span, false);
-        }
-        byteCount += CountBytes(counter, ReadOnlySpan<char>.Empty, true);
+        var byteCount = CountBytes(message, encoding);
         var bytes = ArrayPool<byte>.Shared.Rent(byteCount);
         try
         {
