@@ -30,7 +30,7 @@ Partial Friend NotInheritable Class TableLoadOperation
                    dt As QueryResult,
                    mode As ExecuteMode,
                    transaction As DbTransaction)
-        MyBase.New(instance, dt.GetName())
+        MyBase.New(instance, dt?.GetName())
 
         If dt Is Nothing Then
             Throw New ArgumentNullException("dt")
