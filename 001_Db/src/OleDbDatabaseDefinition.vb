@@ -13,7 +13,7 @@ Friend NotInheritable Class OleDbDatabaseDefinition
     End Sub
 
     ''' <summary>
-    ''' Matches the column's .NET type name against SqlDbType member names, ignoring case. A name
+    ''' Matches the column's .NET type name against the .NET type names behind the SqlDbType members, ignoring case. A name
     ''' with no match leaves Type and TypeStr as they were.
     ''' </summary>
     Private Shared Function SetFieldType(ByVal column As DataColumn, ByRef field As S_DBField) As S_DBField
@@ -21,25 +21,25 @@ Friend NotInheritable Class OleDbDatabaseDefinition
         If StringComparer.OrdinalIgnoreCase.Equals(typeName, NameOf(SqlDbType.Decimal)) Then
             field.Type = TypeCode.Decimal
             field.TypeStr = "Decimal"
-        ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, NameOf(SqlDbType.Float)) Then
+        ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, GetType(Double).Name) Then
             field.Type = TypeCode.Double
             field.TypeStr = "Float"
-        ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, NameOf(SqlDbType.VarChar)) Then
+        ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, GetType(String).Name) Then
             field.Type = TypeCode.String
             field.TypeStr = "VarChar"
-        ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, NameOf(SqlDbType.Int)) Then
+        ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, GetType(Int32).Name) Then
             field.Type = TypeCode.Int32
             field.TypeStr = "Int"
-        ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, NameOf(SqlDbType.SmallInt)) Then
+        ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, GetType(Int16).Name) Then
             field.Type = TypeCode.Int16
             field.TypeStr = "SmallInt"
-        ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, NameOf(SqlDbType.BigInt)) Then
+        ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, GetType(Int64).Name) Then
             field.Type = TypeCode.Int64
             field.TypeStr = "BigInt"
-        ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, NameOf(SqlDbType.TinyInt)) Then
+        ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, GetType(Byte).Name) Then
             field.Type = TypeCode.Byte
             field.TypeStr = "TinyInt"
-        ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, NameOf(SqlDbType.Bit)) Then
+        ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, GetType(Boolean).Name) Then
             field.Type = TypeCode.Boolean
             field.TypeStr = "Bit"
         ElseIf StringComparer.OrdinalIgnoreCase.Equals(typeName, NameOf(SqlDbType.Timestamp)) Then
@@ -72,7 +72,7 @@ Friend NotInheritable Class OleDbDatabaseDefinition
         Dim cmd = GetDriver()
         If cmd Is Nothing Then Return Nothing
         Dim oRes As QueryResult = Nothing
-        If (Not TryInvoke(Of DatabaseDriver, String, QueryResult)(Function(driver, sql) driver.LoadTable(sql), cmd, "LOCK TABLE " & tableName, oRes)) Then Return Nothing
+        If (Not TryInvoke(Of DatabaseDriver, String, QueryResult)(Function(driver, sql) driver.LoadTable(sql), cmd, "SELECT * FROM " & tableName & " WHERE 1=0", oRes)) Then Return Nothing
         Dim oRetVal As New List(Of S_DBField)
         If (oRes.GetDataSet() Is Nothing) Then Return Nothing
         ' Field definitions come from the column metadata of the first result table, not from its
