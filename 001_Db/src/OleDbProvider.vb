@@ -87,9 +87,9 @@ Friend NotInheritable Class OleDbProvider
         ' Every direction other than Output, including InputOutput, is built from the field's
         ' value.
         If procedureParameter.Direction <> ParameterDirection.Output Then
-            Return New SqlParameter(procedureParameter.FieldName, procedureParameter.FieldValue)
+            Return New OleDbParameter(procedureParameter.FieldName, procedureParameter.FieldValue)
         Else
-            Return New SqlParameter(procedureParameter.FieldName, CObj(GetOleDbTypes()(procedureParameter.FieldType)))
+            Return New OleDbParameter(procedureParameter.FieldName, GetOleDbTypes()(procedureParameter.FieldType))
         End If
     End Function
 
