@@ -98,7 +98,7 @@ Friend NotInheritable Class SchemaFieldProvider
         Dim fields As List(Of S_DBField)
 
         Dim result As QueryResult = Nothing
-        If Not TryInvoke(Of DatabaseSession, String, QueryResult)(Function(querySession As DatabaseSession, sqlText As String) querySession.ExecuteQuery(sqlText), session, "SHOW FULL FIELDS FROM " & tableName, result) Then Return Nothing
+        If Not TryInvoke(Of DatabaseSession, String, QueryResult)(Function(querySession As DatabaseSession, sqlText As String) querySession.ExecuteQuery(sqlText), session, "SELECT * FROM " & tableName & " WHERE 1=0", result) Then Return Nothing
         fields = New List(Of S_DBField)
 
         If result.GetDataSet() Is Nothing Then Return Nothing
