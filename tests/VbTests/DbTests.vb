@@ -121,6 +121,38 @@ Public Class DbTests
             Directory.Delete(folder, True)
         End Try
     End Sub
+
+    ' The columns are matched by name, whatever their order and spacing in the CREATE statement,
+    ' and more than one is dropped at once.
+    <Fact>
+    Public Sub SQLite_FieldAddModifyAndRemoveMatchColumnsByName()
+        Dim folder As String = Directory.CreateTempSubdirectory("zelos_dbtest_").FullName
+        Try
+            mDb._DB_Connection = New S_Connection With {.Type = EnumType.SQLite, .Server = Path.Combine(folder, "test.db")}
+            Assert.True(mDb._DB_Open(String.Empty), "_DB_Open failed: " & mDb._DB_Err?.Message)
+            mDb._DB_ScriptExecute("CREATE TABLE ""t"" (""a"" INTEGER, ""b"" INTEGER, ""c"" INTEGER)")
+
+            ' A DDL statement changes no rows, so the results are not asserted.
+            mDb._DB_FieldAddModify("t", New List(Of S_DBField) From {
+                New S_DBField With {.Name = "d", .Type = TypeCode.Int32, .TypeStr = "INTEGER"},
+                New S_DBField With {.Name = "a", .Type = TypeCode.Int32, .TypeStr = "INTEGER"}})
+            mDb._DB_FieldRemove("t", New List(Of String) From {"b", "c"})
+
+            Assert.Equal("a,d", String.Join(",", mDb._TBL_FieldList("t").Select(Function(x) x.Name)))
+            mDb._DB_Close()
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OpenThatThrowsLeavesTheDatabaseClosed()
+        ' System.Data.OleDb, behind the Text engine, throws on this platform while opening.
+        mDb._DB_Connection = New S_Connection With {.Type = EnumType.Text}
+
+        Assert.False(mDb._DB_Open(Path.GetTempPath()))
+        Assert.False(mDb._DBIsOpen)
+    End Sub
 End Class
 
 <Collection("WelsaLio.Db")>

@@ -242,6 +242,7 @@ Public MustInherit Class CDatabase
       End If
     Catch ex As Exception
       _Error._Exception = ex
+      Interlocked.Exchange(mbDatabaseIsOpen, 0)
       Me.Log?.Error(ex, ErrorMessages.GetString(1033734272) + schemaOrFolder + ErrorMessages.GetString(1033734259))
     End Try
 
@@ -379,7 +380,7 @@ Public MustInherit Class CDatabase
         If tmp._DB_Open("information_schema") Then
           Select Case Me._DB_Connection.Type
             Case EnumType.MySql, EnumType.Sql, EnumType.SQLite
-              sCommand = String.Format("SELECT COUNT(*) FROM {0} WHERE {0}.name = {1} AND {0}.schema_name = {2}", tmp._DB_CharEnclose_Table("information_schema.triggers"), tmp._Conv_DataToStr(Name), tmp._Conv_DataToStr(Schema.ToLower()))
+              sCommand = String.Format("SELECT COUNT(*) FROM {0} WHERE {0}.name = {1} AND {0}.schema_name = {2}", tmp._DB_CharEnclose("information_schema") + "." + tmp._DB_CharEnclose("triggers"), tmp._Conv_DataToStr(Name), tmp._Conv_DataToStr(Schema.ToLower()))
           End Select
 
           Dim iTable As Integer = tmp._TBL_Open(sCommand)
@@ -415,7 +416,7 @@ Public MustInherit Class CDatabase
 
           Select Case Me._DB_Connection.Type
             Case EnumType.MySql, EnumType.Sql, EnumType.SQLite
-              sCommand = String.Format("SELECT COUNT(*) FROM {0} WHERE {0}.name = {1} AND {0}.schema_name = {2} AND {0}.type='procedure'", tmp._DB_CharEnclose_Table("information_schema.objects"), tmp._Conv_DataToStr(Name), tmp._Conv_DataToStr(Schema.ToLower()))
+              sCommand = String.Format("SELECT COUNT(*) FROM {0} WHERE {0}.name = {1} AND {0}.schema_name = {2} AND {0}.type='procedure'", tmp._DB_CharEnclose("information_schema") + "." + tmp._DB_CharEnclose("objects"), tmp._Conv_DataToStr(Name), tmp._Conv_DataToStr(Schema.ToLower()))
           End Select
 
           Dim iTable As Integer = tmp._TBL_Open(sCommand)
@@ -546,7 +547,12 @@ Public MustInherit Class CDatabase
       Case EnumType.SQLite
         iTable = -1
         bIsNew = True
-        _SQLite_TableDefinition(Table, oCurrentDBFields)
+        Dim oTableFields As New List(Of S_DBField)
+        _SQLite_TableDefinition(Table, oTableFields)
+        For i = 0 To Field.Count - 1
+          Dim iFound As Integer = oTableFields.FindIndex(Function(f) String.Compare(f.Name, Field(i).Name, True) = 0)
+          oCurrentDBFields.Add(If(iFound >= 0, oTableFields(iFound), New S_DBField))
+        Next
       Case Else
         iTable = Me._TBL_OpenFirstRow(Table)
     End Select
@@ -771,11 +777,11 @@ Public MustInherit Class CDatabase
 
                 End Try
 
-              ' Int32 columns are created as MEDIUMINT, while LoadCurrentColumnDefinition reports
-              ' existing Int32 columns as INT.
+              ' Int32 columns are created as INT, as LoadCurrentColumnDefinition reports existing
+              ' Int32 columns.
               Case TypeCode.Int32
                 If DimString.Length = 0 Then
-                  DimString.Append("MEDIUMINT")
+                  DimString.Append("INT")
                 End If
 
                 If Field(i).Size > 0 Then
@@ -929,7 +935,7 @@ Public MustInherit Class CDatabase
             SingleField = Nothing
             SingleField = New String() {}
 
-            SingleField = sString(lPos).Split(" "c)
+            SingleField = sString(lPos).Trim().Split(" "c)
 
             oField = Nothing
             oField = New S_DBField
@@ -1134,7 +1140,7 @@ Public MustInherit Class CDatabase
         Select Case Me._DB_Connection.Type
           Case EnumType.MySql
             lField.Add("DROP " + Field(i))
-          Case EnumType.Sql
+          Case EnumType.Sql, EnumType.SQLite
             lField.Add(Field(i))
         End Select
       End If
@@ -1149,7 +1155,7 @@ Public MustInherit Class CDatabase
         Case EnumType.Sql
           sCommand.AppendFormat("ALTER TABLE {0} DROP COLUMN {1}", Me._DB_CharEnclose(Table), sSingle)
         Case EnumType.SQLite
-          sCommand.AppendFormat("ALTER TABLE {0} DROP COLUMN {1}", Me._DB_CharEnclose(Table), sSingle)
+          sCommand.Append(String.Join("; ", lField.ConvertAll(Function(f) "ALTER TABLE " + Me._DB_CharEnclose(Table) + " DROP COLUMN " + f)))
       End Select
 
       If Me._DB_CommandExecute(sCommand.ToString()) > 0 Then
