@@ -279,6 +279,11 @@ Public Class CDriverSql
                 ' make local_StateChanged try to reopen.
                 DRIVER._connectionInfo._isConfigured = False
 
+                If Not (DRIVER._connectionInfo._connection Is Nothing) Then
+                    RemoveHandler DRIVER._connectionInfo._connection.StateChange, AddressOf local_StateChanged
+                    DRIVER._connectionInfo._connection.Dispose()
+                End If
+
                 DRIVER._connectionInfo._connection = New SqlConnection(DRIVER._connectionInfo._connectionString)
                 ' Attached before Open so every later drop of this connection reaches the
                 ' reconnect handler.
@@ -388,6 +393,7 @@ Public Class CDriverSql
             _Exception = Nothing
 
             sqlCommand = New SqlCommand(Command, DRIVER._connectionInfo._connection)
+            sqlCommand.Transaction = DRIVER._connectionInfo._transaction
             ' 0 means no time limit: the command waits until the server finishes.
             sqlCommand.CommandTimeout = 0
         Catch ex As Exception
@@ -472,6 +478,7 @@ Public Class CDriverSql
                     Select Case (oRecord.Direction)
                         Case ParameterDirection.Output
                             sqlPar = New SqlParameter(oRecord.FieldName, CType(DRIVER._typeMap(oRecord.FieldType), SqlDbType))
+                            If (sqlPar.SqlDbType = SqlDbType.VarChar) OrElse (sqlPar.SqlDbType = SqlDbType.VarBinary) OrElse (sqlPar.SqlDbType = SqlDbType.Binary) Then sqlPar.Size = -1
                         Case Else
                             sqlPar = New SqlParameter(oRecord.FieldName, oRecord.FieldValue)
                     End Select
@@ -566,8 +573,9 @@ Public Class CDriverSql
             _Exception = Nothing
 
             ' Begin drops any previous transaction and then enlists the new one in every open
-            ' table. Commit and Rollback end it and then detach it. Errors from Commit or
-            ' Rollback are swallowed, and the transaction is disposed either way.
+            ' table. Commit and Rollback end it and then detach it. Errors from Rollback are
+            ' swallowed, a Commit error is stored and gives False, and the transaction is
+            ' disposed either way.
             Select Case (Type)
                 Case EnumTransaction.Begin
                     local_TableTransaction(True)
@@ -591,7 +599,8 @@ Public Class CDriverSql
 
                     Try
                         DRIVER._connectionInfo._transaction.Commit()
-                    Catch
+                    Catch ex As Exception
+                        _Exception = ex
                     End Try
             End Select
 
@@ -599,7 +608,7 @@ Public Class CDriverSql
             ' and Rollback disposes it and detaches it.
             local_TableTransaction(bAx)
 
-            bResult = True
+            bResult = (_Exception Is Nothing)
         Catch ex As Exception
             _Exception = ex
         End Try
