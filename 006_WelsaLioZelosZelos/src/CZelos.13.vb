@@ -31,7 +31,7 @@ Partial Public Class CZelos
 			' The index is only attempted when the create script returns a positive count;
 			' otherwise ret stays at or below zero.
 			If ret > 0 Then
-				Cmd = "CREATE INDEX IF NOT EXISTS " & dbSession._DB_CharEnclose(sTable) & "_Id_IDX"
+				Cmd = "CREATE INDEX IF NOT EXISTS " & dbSession._DB_CharEnclose(sTable & "_Id_IDX")
 				Cmd += " ON " & sTable
 				Cmd += " (Id ASC)"
 				' ret now holds the index result, so a failed index makes the function return
@@ -56,7 +56,7 @@ Partial Public Class CZelos
 			vfield = New S_DBField
 			vfield.Name = "VarKey"
 			vfield.Type = TypeCode.String
-			vfield.Size = 6
+			vfield.Size = 64
 			vfield.DefaultValue = String.Empty
 			lFields.Add(vfield)
 
@@ -65,7 +65,7 @@ Partial Public Class CZelos
 			vfield = New S_DBField
 			vfield.Name = "VarVal"
 			vfield.Type = TypeCode.String
-			vfield.Size = 254
+			vfield.Size = 2048
 			vfield.DefaultValue = String.Empty
 			lFields.Add(vfield)
 
