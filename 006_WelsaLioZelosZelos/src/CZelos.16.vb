@@ -16,8 +16,8 @@ Partial Public Class CZelos
         Try
             ' chmod is a Unix call, so Windows hosts skip it and keep their existing permissions.
             If Not RuntimeInformation.IsOSPlatform(OSPlatform.Windows) Then
-                ' Grants read, write and execute to owner, group and others (mode 0777).
-                Mono.Unix.Native.Syscall.chmod(path, Mono.Unix.Native.FilePermissions.S_IRWXU Or Mono.Unix.Native.FilePermissions.S_IRWXG Or Mono.Unix.Native.FilePermissions.S_IRWXO)
+                ' Grants read, write and execute to owner and group, read and execute to others (mode 0775).
+                Mono.Unix.Native.Syscall.chmod(path, Mono.Unix.Native.FilePermissions.S_IRWXU Or Mono.Unix.Native.FilePermissions.S_IRWXG Or Mono.Unix.Native.FilePermissions.S_IROTH Or Mono.Unix.Native.FilePermissions.S_IXOTH)
             End If
 
         Catch
