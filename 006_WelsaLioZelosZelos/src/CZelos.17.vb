@@ -62,6 +62,7 @@ Partial Public Class CZelos
         ' The handle returned here is used to read the rows and is released by _CloseTable after
         ' the loop.
         cI = _OpenTable(StringTable.GetString(2006592522) & _Table.AdvTypes & StringTable.GetString(2006602653), String.Empty, String.Empty, True, String.Empty)
+        Try
         oRow = Database._TBL_DataRow(cI)
 
         For i As Integer = 0 To oRow.Length - 1
@@ -75,7 +76,9 @@ Partial Public Class CZelos
             dT.Add(sT.ID, sT)
         Next
 
-        _CloseTable(cI)
+        Finally
+            _CloseTable(cI)
+        End Try
 
         'Result
         Return dT
