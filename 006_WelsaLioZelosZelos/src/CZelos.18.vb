@@ -192,7 +192,7 @@ Partial Public Class CZelos
             sAdvCategory = String.Empty
 
             If PAdvType.bFlag_I = False Then
-              sAdvCategory = sAdvCategory + "-"
+              sAdvCategory = sAdvCategory + "I"
             End If
             If PAdvType.bFlag_O = False Then
               sAdvCategory = sAdvCategory + "O"
