@@ -90,7 +90,7 @@ Partial Public Class CZelos
                 _CommandSQL.AppendFormat("INSERT INTO {0}(`Memo`) VALUES({1})", _DB._DB_CharEnclose(pTableName), "'Adv_RNG'")
                 ' This statement goes into the same buffer as the INSERT, so both run in a
                 ' single _DB_CommandExecute call.
-                _CommandSQL.AppendFormat("ALTER TABLE {0} COMMENT {1}", 20, _DB._Conv_DataToStr(Date.Now.ToString(StringTable.dje_z7KKR9JB5_ejd(2006595298))))
+                _CommandSQL.AppendFormat(";ALTER TABLE {0} COMMENT {1}", _DB._DB_CharEnclose(pTableName), _DB._Conv_DataToStr(Date.Now.ToString(StringTable.dje_z7KKR9JB5_ejd(2006595298))))
                 ' _Rst is overwritten here, so on the create path the return value follows the
                 ' marker-row command, not the CREATE script.
                 _Rst = _DB._DB_CommandExecute(_CommandSQL.ToString())
