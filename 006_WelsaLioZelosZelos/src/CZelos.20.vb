@@ -102,6 +102,7 @@ Partial Public Class CZelos
         End Select
 
         schedulerHandle = _OpenTable(sql, String.Empty, String.Empty, True, String.Empty)
+        Try
 
         ' se trova la scheduler apre tutto ciclo su adv
         schedulerTable = Database._TBL_DataTable(schedulerHandle)
@@ -267,6 +268,7 @@ Partial Public Class CZelos
                         End If
                 End Select
 
+                Try
                 ' patch to avoid exception
                 If episodeTable IsNot Nothing Then
 
@@ -501,12 +503,14 @@ Partial Public Class CZelos
                     Next
                 End If
 
-                ' Runs once per scheduler row, after all its days have been turned into items.
+                Finally
+                ' Runs once per scheduler row, after its days have been processed, even when one throws.
                 If useExternalDb = True Then
                     externalDb._TBL_Close(episodeHandle)
                 Else
                     _CloseTable(episodeHandle)
                 End If
+                End Try
             Next
         End If
 
@@ -520,6 +524,10 @@ Partial Public Class CZelos
         Catch
         End Try
 
+        Finally
+        _CloseTable(schedulerHandle)
+        _CloseTable(materialsHandle)
+        End Try
         materialRows = Nothing
     End Sub
 
