@@ -36,6 +36,7 @@ Partial Public Class CZelos
 
 
         NewMouse = _OpenTable(CSQL.ToString, String.Empty, String.Empty, True, String.Empty)
+        Try
 
         vDRow = Database._TBL_DataRow(NewMouse)
 
@@ -104,11 +105,13 @@ Partial Public Class CZelos
 
 
                 Next
-                _CloseTable(NewLista)
-                _CloseTable(NewMouse)
             End If
 
         End If
+        Finally
+            If NewLista <> -1 Then _CloseTable(NewLista)
+            If NewMouse <> -1 Then _CloseTable(NewMouse)
+        End Try
 
     End Sub
     ''' <summary>
