@@ -85,7 +85,7 @@ Partial Public Class CZelos
                         iListOfYears.Sort()
 
                         For x = 0 To iListOfYears.Count - 1
-                            Dim lfTbfiles As String = IO.Path.Combine(IO.Path.Combine(sFolder, iListOfYears(x).ToString), iListOfYears(x).ToString & "tbf")
+                            Dim lfTbfiles As String = IO.Path.Combine(IO.Path.Combine(sFolder, iListOfYears(x).Year.ToString), iListOfYears(x).Year.ToString & "tbf")
 
                             _ImportTbfFile(lfTbfiles, lContracts, iImport.RemoveInitialZeros)
                         Next
