@@ -101,7 +101,7 @@ Partial Public Class CZelos
                 End If
                 _SQL += " AND (_Date IN ("
                 For _Index = 0 To _Date.Count - 1
-                    _SQL = _SQL + Database._DB_CharEnclose("{") + " d " + Database._Conv_DateToStr(_Date(_Index))
+                    _SQL = _SQL + "{d '" + Database._Conv_DateToStr(_Date(_Index)) + "'}"
                     If _Index < _Date.Count - 1 Then _SQL += ", "
                 Next
                 _SQL += "))"
