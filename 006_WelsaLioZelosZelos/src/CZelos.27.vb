@@ -305,6 +305,7 @@ Partial Public Class CZelos
                             ' Messages for these matches were already added inside the loop;
                             ' -1 keeps the final step from adding another one.
                             timeMS = -1
+                            isValid = False
 
                         Else
 
