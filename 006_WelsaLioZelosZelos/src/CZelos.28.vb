@@ -136,6 +136,7 @@ Partial Public Class CZelos
         Dim vTimesTotal As List(Of Integer)
         Dim vIDTimes As List(Of Long)
         Dim vContractTimeAll As List(Of S_ContractTime)
+        Dim dContractTimeIn() As S_ContractTime = dContractTime
 
         SeekTimes = False
 
@@ -156,8 +157,8 @@ Partial Public Class CZelos
         Dim oLog As New List(Of TimeEntry)
         vContractTimeAll = New List(Of S_ContractTime)
 
-        ' Any exception ends the search silently, and the function returns whatever SeekTimes held
-        ' at that point.
+        ' Any exception ends the search: it is kept as the last error, the caller's times are
+        ' restored and the function returns False.
         Try
             If oSchedule.SchedulerDetails.Count > 0 Then
                 If oSchedule.Classification.IDProduct > 0 Then
@@ -334,7 +335,11 @@ Partial Public Class CZelos
                         End If
                 End Select
             End If
-        Catch : End Try
+        Catch ex As Exception
+            dContractTime = dContractTimeIn
+            SeekTimes = False
+            WelsaLio._Error.modError._Exception = ex
+        End Try
 
         vTime = Nothing
         vDataRow = Nothing
