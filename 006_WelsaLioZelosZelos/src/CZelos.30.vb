@@ -338,9 +338,11 @@ Partial Public Class CZelos
 
                             lDayTimes.Clear()
 
+                            Dim oDayDetail As modStructure.S_ContractSchedulerDetail = oSchedulerRecalculate.SchedulerDetails(i)
+
                             lDayTimes = olContractTimes.FindAll(
                                 Function(cT As modStructure.S_ContractTime)
-                                    Return cT.Date = lSeekDates(nDateIndex)
+                                    Return cT.Date = lSeekDates(nDateIndex) AndAlso cT.IDArea = oDayDetail.IDArea AndAlso cT.IDSchedulerDet = oDayDetail.ID
                                 End Function)
 
                             nCount += lDayTimes.Count
@@ -531,6 +533,11 @@ Partial Public Class CZelos
                                         End If
 
                                         If lTimes.Count > 0 Then
+
+                                            aValidities = Array.FindAll(oarrTimesValidity,
+                                                Function(cV As modStructure.S_TimesValidity)
+                                                    Return cV.DateFrom <= lSeekDates(nDateIndex) AndAlso cV.DateTo >= lSeekDates(nDateIndex)
+                                                End Function)
 
                                             ' Runs backwards because times are removed inside
                                             ' the loop.
@@ -746,6 +753,7 @@ Partial Public Class CZelos
                                                         If lPrevSlots(nIndex).SourceTime = lSlotRequests(nRequestIndex).TimeID Then
 
                                                             nPos = 0
+                                                            nKey = Long.MaxValue
 
                                                             For nTimesIndex = 0 To lTimes.Count - 1
 
@@ -879,7 +887,7 @@ Partial Public Class CZelos
 
                                                     For nTimesIndex = lRanges(nRange).StartIndex To lRanges(nRange).EndIndex
 
-                                                        If CDbl(lTimes(nTimesIndex).Times) <> 1000000000 Then
+                                                        If Val(lTimes(nTimesIndex).Times) <> 1000000000 Then
 
                                                             oEntry = New ContractEntry
                                                             oEntry.TimeSlot = lTimes(nTimesIndex)
@@ -1584,6 +1592,10 @@ Partial Public Class CZelos
                         End If
 
                     Next
+
+                Else
+
+                    ParseResultDetails(oSchedulerRecalculate.SchedulerDetails(i).Result, lResults)
 
                 End If
 
