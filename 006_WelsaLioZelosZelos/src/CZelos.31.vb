@@ -48,6 +48,7 @@ Partial Public Class CZelos
                     Try
                         detail.Note = String.Empty
                         detail.IDTime = 0
+                        detail.dDate = Date.MinValue
                         ' The first part must start with yyyyMMdd. A short or non-numeric
                         ' value throws, the error is swallowed, and the record is still added.
                         detail.dDate = New Date(Val(parts(0).Substring(0, 4)), Val(parts(0).Substring(4, 2)), Val(parts(0).Substring(6, 2)))
@@ -312,7 +313,7 @@ Partial Public Class CZelos
                     merged &= (numbers.Substring(materials(index).Position - 1, 1)) & REC_DETAILSTRS
                 Next index
                 record = New CZelos.ContractRecord
-                record.Values = merged.Trim
+                record.Values = If(merged.EndsWith(REC_DETAILSTRS), merged.Substring(0, merged.Length - REC_DETAILSTRS.Length), merged).Trim
                 record.Kind = CZelos.SegmentKind.Merge
                 records.Add(record)
             End If

@@ -44,13 +44,11 @@ INSERT INTO zeTimes (ID, Time) VALUES (1, 28800000), (2, 32400000), (3, 36000000
 
         // The rotation _TimeSeek_MaterialRotation computes here, with MatRotation empty: each area
         // and day is filled by BuildDateSegments' default cycle, one code per valid material in load
-        // order (ARR_NUMBER's character for its Position), each followed by REC_DETAILSTRS. Trim
-        // keeps the last separator, so the split gives one more, empty, code, which
-        // ResolveCyclicIndex reads as Position 1 (IndexOf("") = 0). Slot n of a day takes code
-        // n mod count, and the material with that code's Position.
+        // order (ARR_NUMBER's character for its Position), joined by REC_DETAILSTRS. Slot n of a
+        // day takes code n mod count, and the material with that code's Position.
         //   2026-01-05: before FirstDateRecalculate, untouched (0).
-        //   2026-01-06 and -08: codes P2 P3 P1 "" -> 13 11 12 12 (area 1), 13 11 (area 2).
-        //   2026-01-07: 11 excluded, codes P2 P1 "" -> 13 12 12 13 (area 1), 13 12 (area 2).
+        //   2026-01-06 and -08: codes P2 P3 P1 -> 13 11 12 13 (area 1), 13 11 (area 2).
+        //   2026-01-07: 11 excluded, codes P2 P1 -> 13 12 13 12 (area 1), 13 12 (area 2).
         // With one rotation record the day index never changes the start, so every day starts at
         // code 0. Scheduler 2's rows are not read and keep 77.
         [Xunit.Fact]
@@ -65,7 +63,7 @@ INSERT INTO zeTimes (ID, Time) VALUES (1, 28800000), (2, 32400000), (3, 36000000
             Xunit.Assert.DoesNotContain("[ERROR]", log);
             Xunit.Assert.False(File.Exists(config + "_OUT"));
             Xunit.Assert.Equal(
-                "101/05: 0 0 0 0 | 101/06: 13 11 12 12 | 101/07: 13 12 12 13 | 101/08: 13 11 12 12 | " +
+                "101/05: 0 0 0 0 | 101/06: 13 11 12 13 | 101/07: 13 12 13 12 | 101/08: 13 11 12 13 | " +
                 "102/05: 0 0 | 102/06: 13 11 | 102/07: 13 12 | 102/08: 13 11 | " +
                 "201/05: 77 77 | 201/06: 77 77 | 201/07: 77 77 | 201/08: 77 77",
                 SlotMaterials());
