@@ -103,7 +103,7 @@ Partial Public Class CZelos
         ' With pList given, no query runs; existing entries come only from pList through
         ' InSameArea.
         If pList Is Nothing Then
-            tSQL = _Table.ContractTime & " WHERE "
+            tSQL = _Table.ContractTime & " WHERE ("
             tSQL = tSQL & _Table.ContractSchedulerDetail & ".ID_Area"
             tSQL = tSQL & " IN (" & tAreaList & ")"
             If th.Param.SeekSettings.SeekRange <> modEnum.EnumTimeSeekRange.OptionalPeriod Then
@@ -222,6 +222,8 @@ Partial Public Class CZelos
             tFirstDateRecalculate = True
         End If
         For th.TemplateIndex = 0 To th.Param.SchedulerDetails.Count - 1
+            ' Entries placed for an earlier detail are not existing entries for this one.
+            tCZelos_Retirement_List.RemoveAll(Function(e As TimeEntry) e.Classification.ID < 0)
 
             tMaxPosition_Array = 5
             tFuncList = 1
@@ -607,7 +609,7 @@ Partial Public Class CZelos
                             Next th.EntryIndex
 
                             If th.EntryIndex < 0 Then
-                                tNoShiftPosition.Add(tNoSortArray)
+                                tNoShiftPosition.Insert(0, tNoSortArray)
                             Else
                                 tNoShiftPosition.Insert(th.EntryIndex, tNoSortArray)
                             End If
@@ -625,7 +627,10 @@ Partial Public Class CZelos
                                 tNoShiftPosition(i) = tNoSortArray
 
                                 If Not tNoSortArray.Entry.IsInserted Then
-                                    If pAllowWrite Then
+                                    If tNoSortArray.Entry.Classification.ID < 0 Then
+                                        pTimeArray(-CInt(tNoSortArray.Entry.Classification.ID) - 1).Position = (i + 1) * 2
+                                    ElseIf pAllowWrite Then
+                                        tCZelos_Retirement_List_Modified.RemoveAll(Function(e As TimeEntry) e.Classification.ID = tNoSortArray.Entry.Classification.ID)
                                         tCZelos_Retirement_List_Modified.Add(tNoSortArray.Entry)
                                     End If
                                 End If
@@ -640,10 +645,22 @@ Partial Public Class CZelos
                                 Exit For
                             End If
                         Next x
+                        '' Keep the slot in the existing list with its new positions
+                        tCZelos_Retirement_List.RemoveAll(AddressOf th.SameDateAreaTime)
+                        For x = 0 To tNoShiftPosition.Count - 1
+                            tNoSortArray = tNoShiftPosition(x)
+                            If tNoSortArray.Entry.IsInserted Then tNoSortArray.Entry.Classification.ID = -(j + 1)
+                            tNoSortArray.Entry.IsInserted = False
+                            tCZelos_Retirement_List.Add(tNoSortArray.Entry)
+                        Next x
+                        tCZelos_Retirement_List.Sort(AddressOf ConsumerCache.[Default].CompareScheduleKeys)
                     Else
                         ' An empty slot puts the entry at 2, the first position of the even
                         ' numbering.
                         pTimeArray(j).Position = 2
+                        th.Current.Classification.Position = 2
+                        th.Current.Classification.ID = -(j + 1)
+                        tCZelos_Retirement_List.Add(th.Current)
                     End If
                 End If
 
