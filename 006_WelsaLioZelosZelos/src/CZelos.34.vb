@@ -15,7 +15,8 @@ Partial Public Class CZelos
         ' Throws if itemIndex is outside playQueue.
         Dim item As Placement = playQueue(itemIndex)
         Dim result As Boolean = True
-        If (playQueue.FindIndex(Function(p) p.MaterialId = item.MaterialId) >= 0) Then
+        If (playQueue.FindIndex(0, itemIndex, Function(p) p.MaterialId = item.MaterialId) >= 0 OrElse _
+            playQueue.FindIndex(itemIndex + 1, Function(p) p.MaterialId = item.MaterialId) >= 0) Then
 
             ' verifica se il brano è gia presente in coda dei play
             result = False
