@@ -272,16 +272,19 @@ Partial Public Class CZelos
             field.Type = TypeCode.Int64
             field.Unsigned = True
             field.DefaultValue = 0
+            Fields.Add(field)
             field = New WelsaLio.Db.S_DBField
             field.Name = StringTable.GetString(2006595953)
             field.Type = TypeCode.Int64
             field.Unsigned = True
             field.DefaultValue = 0
+            Fields.Add(field)
             field = New WelsaLio.Db.S_DBField
             field.Name = StringTable.GetString(2006597009)
             field.Type = TypeCode.Int64
             field.Unsigned = True
             field.DefaultValue = 0
+            Fields.Add(field)
             ' This string column has a TypeStr instead of a Size, like the string columns in the
             ' second log table.
             field = New WelsaLio.Db.S_DBField
@@ -446,6 +449,7 @@ Partial Public Class CZelos
             field.Type = TypeCode.String
             field.Size = 255
             field.DefaultValue = String.Empty
+            Fields.Add(field)
             field = New WelsaLio.Db.S_DBField
             ' This column uses the same TypeStr and default of 1 as the matching Int32 column in
             ' the summary table.
