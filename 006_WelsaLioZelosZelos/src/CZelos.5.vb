@@ -32,7 +32,8 @@ Partial Public Class CZelos
             sqlStr &= "PoolAward text NOT NULL,"
             sqlStr &= "DateTime datetime NOT NULL,"
             sqlStr &= "Source int(4) NOT NULL,"
-            sqlStr &= "CapLevel int(4) NOT NULL DEFAULT 1"
+            sqlStr &= "CapLevel int(4) NOT NULL DEFAULT 1,"
+            sqlStr &= "CapType int(4) NOT NULL DEFAULT 1"
             sqlStr &= ");"
 
             ' A result above zero from _DB_ScriptExecute counts as success. Zero or less skips the
@@ -64,7 +65,7 @@ Partial Public Class CZelos
             fieldList.Add(newItem)
 
             newItem = New S_DBField()
-            newItem.Name = "PoolAward" : newItem.Type = TypeCode.String : newItem.Size = 30 : newItem.DefaultValue = String.Empty
+            newItem.Name = "PoolAward" : newItem.Type = TypeCode.String : newItem.TypeStr = "text"
             fieldList.Add(newItem)
 
             newItem = New S_DBField()
@@ -129,7 +130,8 @@ Partial Public Class CZelos
             sqlStr &= "ID bigint(8) NOT NULL PRIMARY KEY AUTO_INCREMENT,"
             sqlStr &= "PoolAward int(4) NOT NULL DEFAULT 0,"
             sqlStr &= "LuckGiftID varchar(20) NOT NULL DEFAULT 0,"
-            sqlStr &= "DateTime text NOT NULL"
+            sqlStr &= "DateTime text NOT NULL,"
+            sqlStr &= "CapType text NOT NULL"
             sqlStr &= ");"
 
             ' Only the CREATE result is kept here. A table created by this call gets no later
@@ -152,7 +154,7 @@ Partial Public Class CZelos
             fieldList.Add(newItem)
 
             newItem = New S_DBField()
-            newItem.Name = "DateTime" : newItem.Type = TypeCode.String : newItem.Size = 7 : newItem.DefaultValue = String.Empty
+            newItem.Name = "DateTime" : newItem.Type = TypeCode.String : newItem.TypeStr = "text"
             fieldList.Add(newItem)
 
             newItem = New S_DBField()
@@ -352,7 +354,10 @@ Partial Public Class CZelos
             sqlStr &= "PlayNum int(4) NOT NULL DEFAULT 0,"
             sqlStr &= "LuckGiftID varchar(7) NOT NULL DEFAULT 0,"
             sqlStr &= "CapType text NOT NULL,"
-            sqlStr &= "CapLevel text NOT NULL"
+            sqlStr &= "CapLevel text NOT NULL,"
+            sqlStr &= "PoolAward int(4) NOT NULL DEFAULT 0,"
+            sqlStr &= "TypeMsg int(4) NOT NULL DEFAULT 0,"
+            sqlStr &= "DateTime varchar(254) NOT NULL DEFAULT ''"
             sqlStr &= ");"
 
             nRunType = _db._DB_ScriptExecute(sqlStr)
