@@ -38,9 +38,9 @@ Partial Public Class CZelos
                 Cmd.Clear()
                 ' No `cnt_val` is given here, so this row takes the column default of 0.
                 Cmd.AppendFormat("INSERT INTO {0} (dateline) VALUES({1});", database._DB_CharEnclose(TName), "0")
-                Cmd.AppendFormat("INSERT INTO {0} (dateline,cnt_val) VALUES({1},{2});", 1, database._Conv_DataToStr("daily_room_card_cnt"))
-                Cmd.AppendFormat("INSERT INTO {0} (dateline,cnt_val) VALUES({1},{2});", 2, database._Conv_DataToStr("daily_room_danmaku_cnt"))
-                Cmd.AppendFormat("INSERT INTO {0} (dateline,cnt_val) VALUES({1},{2});", 3, database._Conv_DataToStr("daily_room_new_member_cnt"))
+                Cmd.AppendFormat("INSERT INTO {0} (dateline,cnt_val) VALUES({1},{2});", database._DB_CharEnclose(TName), 1, database._Conv_DataToStr("daily_room_card_cnt"))
+                Cmd.AppendFormat("INSERT INTO {0} (dateline,cnt_val) VALUES({1},{2});", database._DB_CharEnclose(TName), 2, database._Conv_DataToStr("daily_room_danmaku_cnt"))
+                Cmd.AppendFormat("INSERT INTO {0} (dateline,cnt_val) VALUES({1},{2});", database._DB_CharEnclose(TName), 3, database._Conv_DataToStr("daily_room_new_member_cnt"))
 
                 ' This overwrites the create result. The method's return value then reflects the
                 ' insert batch, not the `CREATE TABLE`.
