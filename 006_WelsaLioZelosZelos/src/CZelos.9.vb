@@ -71,7 +71,7 @@ Partial Public Class CZelos
             field = New WelsaLio.Db.S_DBField : field.Name = StringTable.GetString(2006584763) : field.Type = TypeCode.Int32 : field.TypeStr = StringTable.GetString(2006595127) : field.DefaultValue = 0 : fields.Add(field)
             field = New WelsaLio.Db.S_DBField : field.Name = StringTable.GetString(2006607157) : field.Type = TypeCode.Int32 : field.TypeStr = StringTable.GetString(2006595127) : field.DefaultValue = 0 : fields.Add(field)
             field = New WelsaLio.Db.S_DBField : field.Name = StringTable.GetString(2006607143) : field.Type = TypeCode.Int32 : field.TypeStr = StringTable.GetString(2006595127) : field.DefaultValue = 0 : fields.Add(field)
-            field = New WelsaLio.Db.S_DBField : field.Name = StringTable.GetString(2006587834) : field.Type = TypeCode.Int32 : field.TypeStr = StringTable.GetString(2006595127) : field.DefaultValue = 0
+            field = New WelsaLio.Db.S_DBField : field.Name = StringTable.GetString(2006587834) : field.Type = TypeCode.Int32 : field.TypeStr = StringTable.GetString(2006595127) : field.DefaultValue = 0 : fields.Add(field)
             ' This is the only floating-point column. It has its own TypeStr and the Double
             ' literal 0.0# as its default.
             field = New WelsaLio.Db.S_DBField : field.Name = StringTable.GetString(2006585689) : field.Type = TypeCode.Double : field.TypeStr = StringTable.GetString(2006607128) : field.DefaultValue = 0.0# : fields.Add(field)
