@@ -288,14 +288,14 @@ Partial Public Class CZelos
                                         tmpCount,
                                         oMat, oMatValid)
                     Catch ex As Exception
-                        vError_Str = String.Format("Urutan material pada tanggal {0} area {1} materialnya kosong! Total Material {2}, total validasi material {3}! Harap periksa pada Master Material atau Kesepakatan Area", tmpDateCheck.ToString("yyyy-MM-dd"), vContractTime(iRow).IDSchedulerDet, tmpCount, vMaterial.Length, oScheduler.MatRotation)
+                        vError_Str = String.Format("Urutan material pada tanggal {0} area {1} materialnya kosong! Total Material {2}, total validasi material {3}! Harap periksa pada Master Material atau Kesepakatan Area", tmpDateCheck.ToString("yyyy-MM-dd"), tmpCount, vMaterial.Length, vMatBorrow.Count, vContractTime(iRow).IDSchedulerDet, oScheduler.MatRotation)
                         vError.Add(vError_Str)
                     End Try
 
                     Try
                         BuildDateSegments(tmpDateCheck, vMatBorrow, vMatSegment, oScheduler.MatRotation)
                     Catch ex As Exception
-                        vError_Str = String.Format("Daftar material pada tanggal {0} area {1} kosong! Total Material {2}, total validasi material {3}! Harap periksa pada Master Material atau Kesepakatan Area", tmpDateCheck.ToString("yyyy-MM-dd"), vContractTime(iRow).IDSchedulerDet, tmpCount, vMatBorrow.Count, oScheduler.MatRotation)
+                        vError_Str = String.Format("Daftar material pada tanggal {0} area {1} kosong! Total Material {2}, total validasi material {3}! Harap periksa pada Master Material atau Kesepakatan Area", tmpDateCheck.ToString("yyyy-MM-dd"), tmpCount, vMaterial.Length, vMatBorrow.Count, vContractTime(iRow).IDSchedulerDet, oScheduler.MatRotation)
                         vError.Add(vError_Str)
                     End Try
                 End If
@@ -333,7 +333,7 @@ Partial Public Class CZelos
                     vContractTime(iRow).IDMaterial = vMatBorrow(x).ID
                 Else
                     vContractTime(iRow).IDMaterial = 0
-                    vError_Str = String.Format("Urutan material pada tanggal {0} jam {4} area {2} sangat singkat! Total Material {1}, total validasi material {3}! Harap periksa pada Master Material atau Kesepakatan Area", vContractTime(iRow).Date.ToString("yyyy-MM-dd"), vContractTime(iRow).Time, vContractTime(iRow).IDSchedulerDet, vContractTime(iRow).IDArea, vMaterial.Length, vMatBorrow.Count, oScheduler.MatRotation)
+                    vError_Str = String.Format("Urutan material pada tanggal {0} jam {4} area {2} sangat singkat! Total Material {1}, total validasi material {3}! Harap periksa pada Master Material atau Kesepakatan Area", vContractTime(iRow).Date.ToString("yyyy-MM-dd"), vMaterial.Length, vContractTime(iRow).IDArea, vMatBorrow.Count, vContractTime(iRow).Time, vContractTime(iRow).IDSchedulerDet, oScheduler.MatRotation)
                     vError.Add(vError_Str)
                 End If
             End If

@@ -70,7 +70,8 @@ INSERT INTO zeTimes (ID, Time) VALUES (1, 28800000), (2, 32400000), (3, 36000000
         }
 
         // On 2026-01-08 every material is excluded: no slot of that day can be filled, each is
-        // written back with IDMaterial 0 and gets one line in _OUT.
+        // written back with IDMaterial 0 and gets one line in _OUT, naming its time, its area and
+        // the three materials of which none is valid.
         [Xunit.Fact]
         public void MaterialRotationWritesOneLinePerUnfilledSlotToTheOutputFile()
         {
@@ -84,6 +85,7 @@ INSERT INTO zeTimes (ID, Time) VALUES (1, 28800000), (2, 32400000), (3, 36000000
             string[] lines = File.ReadAllText(config + "_OUT").Split('\n');
             Xunit.Assert.Equal(6, lines.Length);
             Xunit.Assert.All(lines, line => Xunit.Assert.Contains("2026-01-08", line));
+            Xunit.Assert.StartsWith("Urutan material pada tanggal 2026-01-08 jam 28800000 area 1 sangat singkat! Total Material 3, total validasi material 0!", lines[0]);
             Xunit.Assert.Contains("101/07: 12 12 12 12 | 101/08: 0 0 0 0 | ", SlotMaterials());
         }
 
