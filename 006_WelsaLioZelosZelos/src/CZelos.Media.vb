@@ -277,7 +277,7 @@ Partial Public Class CZelos
             ' The previous item is marked when it has no parent, is this item's parent, or is a
             ' sibling of the same child type. The first item has no predecessor and is skipped.
             If Items(i - 1).IDParent = 0 OrElse
-               Items(i).ID = Items(i - 1).IDParent OrElse
+               Items(i).IDParent = Items(i - 1).ID OrElse
                (Items(i).IDParent = Items(i - 1).IDParent AndAlso Items(i).ChildType = Items(i - 1).ChildType) Then
               If Items(i - 1).ExcludeIdentifiers.IndexOf(StringTable.GetString(2006625093)) < 0 Then
                 Items(i - 1).ExcludeIdentifiers &= StringTable.GetString(2006625093)
