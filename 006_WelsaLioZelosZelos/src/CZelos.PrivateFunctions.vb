@@ -37,7 +37,7 @@ Partial Public Class CZelos
 			sSQL = "SELECT *"
 			sSQL += " FROM " & _Table.ContractTime & "," & _Table.Materials & "," & _Table.ContractSchedulerDetail &
 				"," & _Table.ContractScheduler & "," & _Table.Products &
-				" WHERE ((" & sArea & "))"
+				" WHERE ((ContractSchedulerDetail.IDArea IN (" & sArea & ")))"
 
 			' With OptionalPeriod the rows are not limited to the classification's type.
 			If PVTStructTime.SeekSettings.SeekRange <> modEnum.EnumTimeSeekRange.OptionalPeriod Then
@@ -146,10 +146,10 @@ Partial Public Class CZelos
 				' Set whenever a recalculation date exists, even if the query then fails.
 				vbFX = True
 
-				sSQL = "SELECT * FROM " & _Table.ContractTime & "," & _Table.ContractSchedulerDetail &
-					" WHERE ((" & sArea & "))"
+				sSQL = "SELECT * FROM " & _Table.ContractTime & "," & _Table.ContractSchedulerDetail & "," & _Table.ContractScheduler &
+					" WHERE ((ContractSchedulerDetail.IDArea IN (" & sArea & ")))"
 
-				sSQL += " AND ContractScheduler.IDProject>" & PVTStructTime.Classification.ID
+				sSQL += " AND ContractScheduler.IDProject=" & PVTStructTime.Classification.ID
 				sSQL += " AND ContractScheduler.DateStart<" & Database._Conv_DateTimeToStr(PVTStructTime.SeekSettings.dFirstDateRecalculate)
 
 				iCount = Database._TBL_Open(sSQL)
@@ -170,7 +170,7 @@ Partial Public Class CZelos
 			End If
 
 			sSQL = "SELECT * FROM " & _Table.ContractTime & "," & _Table.ContractSchedulerDetail &
-				" WHERE ((" & sArea & "))"
+				" WHERE ((ContractSchedulerDetail.IDArea IN (" & sArea & ")))"
 
 
 			If PVTStructTime.SeekSettings.SeekRange <> modEnum.EnumTimeSeekRange.OptionalPeriod Then
