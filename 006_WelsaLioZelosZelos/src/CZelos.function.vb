@@ -461,8 +461,8 @@ Partial Public Class CZelos
 									SetUnixFilePermissions(nFolder)
 
 									nFile = System.IO.Path.Combine(nFolder, CurDate.Substring(0, 4) _
-																	& CurDate.Substring(5, 2) _
-																	& CurDate.Substring(8, 2) _
+																	& CurDate.Substring(4, 2) _
+																	& CurDate.Substring(6, 2) _
 																	& ModStructure2015._DefaultFileExt)
 
 									oConfig._FileName = nFile
@@ -618,8 +618,8 @@ Partial Public Class CZelos
 					SetUnixFilePermissions(nFile)
 
 					_File.modFile._Delete(IO.Path.Combine(SaveFolder, NameFolderYear, CurDate.Substring(0, 4) _
-																		& CurDate.Substring(5, 2) _
-																		& CurDate.Substring(8, 2) _
+																		& CurDate.Substring(4, 2) _
+																		& CurDate.Substring(6, 2) _
 																		& ModStructure2015._DefaultFileExt & ".bak"))
 				End If
 			End If
