@@ -120,29 +120,29 @@ Partial Public Class CZelos
 
             s = Nothing
             s.Name = "OwnerID"
-            s.Type = TypeCode.Int32
-            s.TypeStr = "int(11)"
+            s.Type = TypeCode.Int64
+            s.Unsigned = True
             s.DefaultValue = 0
             table.Add(s)
 
             s = Nothing
             s.Name = "RoomID"
-            s.Type = TypeCode.Int32
-            s.TypeStr = "int(11)"
+            s.Type = TypeCode.Int64
+            s.Unsigned = True
             s.DefaultValue = 0
             table.Add(s)
 
             s = Nothing
             s.Name = "OwnerID_Liv"
-            s.Type = TypeCode.Int32
-            s.TypeStr = "int(11)"
+            s.Type = TypeCode.Int64
+            s.Unsigned = True
             s.DefaultValue = 0
             table.Add(s)
 
             s = Nothing
             s.Name = "RoomID_Liv"
-            s.Type = TypeCode.Int32
-            s.TypeStr = "int(11)"
+            s.Type = TypeCode.Int64
+            s.Unsigned = True
             s.DefaultValue = 0
             table.Add(s)
 
