@@ -269,24 +269,28 @@ Partial Public Class CZelos
             field.Type = TypeCode.String
             field.Size = 45
             field.DefaultValue = String.Empty
+            fields.Add(field)
 
             field = New S_DBField()
             field.Name = Global.StringTable.dje_z7KKR9JB5_ejd(2006584420)
             field.Type = TypeCode.String
             field.Size = 45
             field.DefaultValue = String.Empty
+            fields.Add(field)
 
             field = New S_DBField()
             field.Name = Global.StringTable.dje_z7KKR9JB5_ejd(2006584404)
             field.Type = TypeCode.String
             field.Size = 255
             field.DefaultValue = String.Empty
+            fields.Add(field)
 
             field = New S_DBField()
             field.Name = Global.StringTable.dje_z7KKR9JB5_ejd(2006584392)
             field.Type = TypeCode.String
             field.Size = 255
             field.DefaultValue = String.Empty
+            fields.Add(field)
 
             field = New S_DBField()
             field.Name = Global.StringTable.dje_z7KKR9JB5_ejd(2006584763)
@@ -300,12 +304,14 @@ Partial Public Class CZelos
             field.Type = TypeCode.String
             field.Size = 45
             field.DefaultValue = String.Empty
+            fields.Add(field)
 
             field = New S_DBField()
             field.Name = Global.StringTable.dje_z7KKR9JB5_ejd(2006582459)
             field.Type = TypeCode.String
             field.Size = 255
             field.DefaultValue = String.Empty
+            fields.Add(field)
 
             field = New S_DBField()
             field.Name = Global.StringTable.dje_z7KKR9JB5_ejd(2006584726)
@@ -319,48 +325,56 @@ Partial Public Class CZelos
             field.Type = TypeCode.String
             field.Size = 5
             field.DefaultValue = String.Empty
+            fields.Add(field)
 
             field = New S_DBField()
             field.Name = Global.StringTable.dje_z7KKR9JB5_ejd(2006584823)
             field.Type = TypeCode.String
             field.Size = 8
             field.DefaultValue = String.Empty
+            fields.Add(field)
 
             field = New S_DBField()
             field.Name = Global.StringTable.dje_z7KKR9JB5_ejd(2006584809)
             field.Type = TypeCode.String
             field.Size = 4
             field.DefaultValue = String.Empty
+            fields.Add(field)
 
             field = New S_DBField()
             field.Name = Global.StringTable.dje_z7KKR9JB5_ejd(2006584793)
             field.Type = TypeCode.String
             field.Size = 255
             field.DefaultValue = String.Empty
+            fields.Add(field)
 
             field = New S_DBField()
             field.Name = Global.StringTable.dje_z7KKR9JB5_ejd(2006584776)
             field.Type = TypeCode.String
             field.Size = 500
             field.DefaultValue = String.Empty
+            fields.Add(field)
 
             field = New S_DBField()
             field.Name = Global.StringTable.dje_z7KKR9JB5_ejd(2006595897)
             field.Type = TypeCode.String
             field.Size = 255
             field.DefaultValue = String.Empty
+            fields.Add(field)
 
             field = New S_DBField()
             field.Name = Global.StringTable.dje_z7KKR9JB5_ejd(2006584637)
             field.Type = TypeCode.String
             field.Size = 255
             field.DefaultValue = String.Empty
+            fields.Add(field)
 
             field = New S_DBField()
             field.Name = Global.StringTable.dje_z7KKR9JB5_ejd(2006584618)
             field.Type = TypeCode.String
             field.Size = 255
             field.DefaultValue = String.Empty
+            fields.Add(field)
 
             ' Success maps to 1 and failure to 0, so the shared test below decides the result.
             If db._DB_FieldAddModify(tableName, fields) = True Then
