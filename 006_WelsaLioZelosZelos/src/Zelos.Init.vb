@@ -92,54 +92,63 @@ Partial Public Class CZelos
             _Field.Type = TypeCode.String
             _Field.Size = 254
             _Field.DefaultValue = String.Empty
+            Fields.Add(_Field)
 
             _Field = New S_DBField
             _Field.Name = _SQL_UserName
             _Field.Type = TypeCode.String
             _Field.Size = 254
             _Field.DefaultValue = String.Empty
+            Fields.Add(_Field)
 
             _Field = New S_DBField
             _Field.Name = _SQL_PassWord
             _Field.Type = TypeCode.String
             _Field.Size = 30
             _Field.DefaultValue = String.Empty
+            Fields.Add(_Field)
 
             _Field = New S_DBField
             _Field.Name = _SQL_UserNick
             _Field.Type = TypeCode.String
             _Field.Size = 254
             _Field.DefaultValue = String.Empty
+            Fields.Add(_Field)
 
             _Field = New S_DBField
             _Field.Name = _SQL_UserDesc
             _Field.Type = TypeCode.String
             _Field.Size = 254
             _Field.DefaultValue = String.Empty
+            Fields.Add(_Field)
 
             _Field = New S_DBField
             _Field.Name = _SQL_DeviceID
             _Field.Type = TypeCode.String
             _Field.Size = 10
             _Field.DefaultValue = String.Empty
+            Fields.Add(_Field)
 
             _Field = New S_DBField
             _Field.Name = _SQL_CreateTime
             _Field.Type = TypeCode.String
             _Field.Size = 100
             _Field.DefaultValue = String.Empty
+            Fields.Add(_Field)
 
             _Field = New S_DBField
             _Field.Name = _SQL_LastTime
             _Field.Type = TypeCode.String
             _Field.Size = 30
             _Field.DefaultValue = String.Empty
+            Fields.Add(_Field)
 
             _Field = New S_DBField
             _Field.Name = _SQL_LastLogin
             _Field.Type = TypeCode.String
             _Field.Size = 30
             _Field.DefaultValue = String.Empty
+            Fields.Add(_Field)
 
 
             _Field = New S_DBField
@@ -147,34 +156,40 @@ Partial Public Class CZelos
             _Field.Type = TypeCode.String
             _Field.Size = 30
             _Field.DefaultValue = String.Empty
+            Fields.Add(_Field)
 
             _Field = New S_DBField
             _Field.Name = _SQL_PublicAcc
             _Field.Type = TypeCode.String
             _Field.Size = 100
             _Field.DefaultValue = String.Empty
+            Fields.Add(_Field)
 
             _Field = New S_DBField
             _Field.Name = _SQL_AppId
             _Field.Type = TypeCode.String
             _Field.Size = 30
             _Field.DefaultValue = String.Empty
+            Fields.Add(_Field)
 
             _Field = New S_DBField
             _Field.Name = _SQL_SignToken
             _Field.Type = TypeCode.String
             _Field.Size = 1000
             _Field.DefaultValue = String.Empty
+            Fields.Add(_Field)
 
             _Field = New S_DBField
             _Field.Name = _SQL_Created
             _Field.Type = TypeCode.DateTime
             _Field.DefaultValue = 0
+            Fields.Add(_Field)
 
             _Field = New S_DBField
             _Field.Name = _SQL_Modified
             _Field.Type = TypeCode.DateTime
             _Field.DefaultValue = 0
+            Fields.Add(_Field)
 
             _Field = New S_DBField
             _Field.Name = _SQL_Deleted
