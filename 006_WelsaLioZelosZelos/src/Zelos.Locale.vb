@@ -60,7 +60,7 @@ Partial Public Class CZelos
         If _slots(Index).Columns.Count < 1 Then
 
             With _slots(Index)
-                ' Each Case below uses ReDim without Preserve, which allocates a new array anyway.
+                ' Each Case below allocates a new array anyway.
                 ' This line only drops the empty array first.
                 .Columns = Nothing
 
@@ -857,6 +857,8 @@ Partial Public Class CZelos
                         .Columns(15).Name = StringTable.GetString(2006582459)
                         .Columns(10).Name = StringTable.GetString(2006584420)
                         .Columns(11).Name = StringTable.GetString(2006584404)
+                    Case Else
+                        .Columns = New ColumnValue() {}
                 End Select
 
                 ' Every entry, named or not, gets Number -1 after the names are set, so no entry
