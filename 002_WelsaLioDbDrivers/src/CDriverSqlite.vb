@@ -158,6 +158,10 @@ Public Class CDriverSqlite
         Try
             _State.IsConnected = False
             _State.Link.IsOpen = False
+            If _State.Link.Connection IsNot Nothing Then
+                RemoveHandler _State.Link.Connection.StateChange, AddressOf _DB_StateCheck
+                _State.Link.Connection.Dispose()
+            End If
             _State.Link.Connection = New SQLiteConnection(_State.Link.ConnectionString)
             ' The handler is attached before Open so state changes during and after opening are
             ' observed.
@@ -309,7 +313,7 @@ Public Class CDriverSqlite
                             ' Output parameters take their DbType from FieldTypeMap, indexed by
                             ' the field's EnumVarType. All other directions are typed from the
                             ' value they carry.
-                            parameter = New SQLiteParameter(CurrentParam.FieldName, _State.FieldTypeMap(CurrentParam.FieldType))
+                            parameter = New SQLiteParameter(CurrentParam.FieldName, CType(_State.FieldTypeMap(CurrentParam.FieldType), DbType))
 
                         Case Else
                             parameter = New SQLiteParameter(CurrentParam.FieldName, CurrentParam.FieldValue)
@@ -411,15 +415,16 @@ Public Class CDriverSqlite
                     lTransaction = True
                     Try
                         _State.Link.Transaction.Commit()
-                    Catch
+                    Catch ex As Exception
+                        _Exception = ex
                     End Try
             End Select
             ' Passing False (start) attaches the current transaction to the tables. Passing True
-            ' (rollback or commit) disposes it and detaches it, even when Rollback or Commit threw
-            ' and was ignored.
+            ' (rollback or commit) disposes it and detaches it, even when Rollback or Commit threw. A
+            ' Rollback error is ignored; a Commit error is kept and gives False.
             _DB_SetTransaction(lTransaction)
 
-            _ret = True
+            _ret = (_Exception Is Nothing)
         Catch ex As Exception
             _Exception = ex
         End Try
