@@ -32,7 +32,7 @@ Friend NotInheritable Class TableCommand
     End Sub
 
     Public Sub New(owner As DatabaseDriver, table As QueryResult, action As TableAction, transaction As DbTransaction)
-        MyBase.New(owner, table.GetSql)
+        MyBase.New(owner, table?.GetSql)
 
         If table Is Nothing Then
             Throw New ArgumentNullException(ErrorMessages.GetText(1033734018))
