@@ -45,10 +45,10 @@ Partial Public Class CZelos
             If nRunType > 0 Then
                 mySbr.Clear()
                 mySbr.AppendFormat("ALTER TABLE {0} CHANGE COLUMN `ID` `ID` bigint(8) NOT NULL PRIMARY KEY AUTO_INCREMENT FIRST, ADD INDEX pool (Pool ASC, DateTime ASC) , ADD INDEX wbkey (WBKey ASC, DateTime ASC); ", _db._DB_CharEnclose(_tName), "PRIMARY")
-                mySbr.AppendFormat("ALTER TABLE {0} ALTER COLUMN Protect SET DEFAULT{1}; ", 1, _db._Conv_DataToStr(String.Empty))
-                mySbr.AppendFormat("ALTER TABLE {0} ALTER COLUMN CapLevel SET DEFAULT{1}; ", 2, _db._Conv_DataToStr("0"))
-                mySbr.AppendFormat("ALTER TABLE {0} ALTER COLUMN CapHour SET DEFAULT{1}; ", 3, _db._Conv_DataToStr("0"))
-                mySbr.AppendFormat("ALTER TABLE {0} ALTER COLUMN CapDay SET DEFAULT{1}; ", 4, _db._Conv_DataToStr("0"))
+                mySbr.AppendFormat("ALTER TABLE {0} ALTER COLUMN Protect SET DEFAULT{1}; ", _db._DB_CharEnclose(_tName), _db._Conv_DataToStr(String.Empty))
+                mySbr.AppendFormat("ALTER TABLE {0} ALTER COLUMN CapLevel SET DEFAULT{1}; ", _db._DB_CharEnclose(_tName), _db._Conv_DataToStr("0"))
+                mySbr.AppendFormat("ALTER TABLE {0} ALTER COLUMN CapHour SET DEFAULT{1}; ", _db._DB_CharEnclose(_tName), _db._Conv_DataToStr("0"))
+                mySbr.AppendFormat("ALTER TABLE {0} ALTER COLUMN CapDay SET DEFAULT{1}; ", _db._DB_CharEnclose(_tName), _db._Conv_DataToStr("0"))
                 ' Each AppendFormat ends its statement with "; ", so the whole batch goes to the
                 ' database in a single _DB_CommandExecute call.
                 nRunType = _db._DB_CommandExecute(mySbr.ToString)
