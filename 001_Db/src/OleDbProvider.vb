@@ -1,6 +1,5 @@
 Imports System.Data.Common
 Imports System.Data.OleDb
-Imports System.Data.SqlClient
 Imports WelsaLio._Folder
 Imports WelsaLio.Db
 
