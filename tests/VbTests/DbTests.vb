@@ -51,6 +51,11 @@ Public Class DbTests
         Return mDb._DB_Open(mSchema)
     End Function
 
+    Private Function OpenSQLite(folder As String) As Boolean
+        mDb._DB_Connection = New S_Connection With {.Type = EnumType.SQLite, .Server = Path.Combine(folder, "test.db")}
+        Return mDb._DB_Open(String.Empty)
+    End Function
+
     Private Function ReadNames(sql As String) As List(Of String)
         Dim handle As Integer = mDb._TBL_Open(sql)
         Assert.True(handle >= 0, "_TBL_Open failed: " & mDb._DB_Err?.Message)
@@ -105,8 +110,7 @@ Public Class DbTests
     Public Sub SQLite_OpenCreateInsertReadBack()
         Dim folder As String = Directory.CreateTempSubdirectory("zelos_dbtest_").FullName
         Try
-            mDb._DB_Connection = New S_Connection With {.Type = EnumType.SQLite, .Server = Path.Combine(folder, "test.db")}
-            Assert.True(mDb._DB_Open(String.Empty), "_DB_Open failed: " & mDb._DB_Err?.Message)
+            Assert.True(OpenSQLite(folder), "_DB_Open failed: " & mDb._DB_Err?.Message)
 
             mDb._DB_ScriptExecute("CREATE TABLE t (id INTEGER PRIMARY KEY, name TEXT)")
             Assert.Equal(1L, mDb._DB_CommandExecute("INSERT INTO t (name) VALUES ('alpha')"))
@@ -128,8 +132,7 @@ Public Class DbTests
     Public Sub SQLite_FieldAddModifyAndRemoveMatchColumnsByName()
         Dim folder As String = Directory.CreateTempSubdirectory("zelos_dbtest_").FullName
         Try
-            mDb._DB_Connection = New S_Connection With {.Type = EnumType.SQLite, .Server = Path.Combine(folder, "test.db")}
-            Assert.True(mDb._DB_Open(String.Empty), "_DB_Open failed: " & mDb._DB_Err?.Message)
+            Assert.True(OpenSQLite(folder), "_DB_Open failed: " & mDb._DB_Err?.Message)
             mDb._DB_ScriptExecute("CREATE TABLE ""t"" (""a"" INTEGER, ""b"" INTEGER, ""c"" INTEGER)")
 
             ' A DDL statement changes no rows, so the results are not asserted.
