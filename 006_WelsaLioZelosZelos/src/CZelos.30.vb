@@ -721,14 +721,6 @@ Partial Public Class CZelos
                                             ' for this date.
                                             If lTimes.Count > 0 Then
 
-                                                Erase aValidities
-                                                ReDim aValidities(-1)
-
-                                                aValidities = Array.FindAll(oarrTimesValidity,
-                                                    Function(cV As modStructure.S_TimesValidity)
-                                                        Return cV.DateFrom <= lSeekDates(nDateIndex) AndAlso cV.DateTo >= lSeekDates(nDateIndex)
-                                                    End Function)
-
                                                 ' lRanges is rebuilt from the request quantity. The
                                                 ' loop at 706 places at most one spot per range,
                                                 ' apart from the single widened retry, and nCounter
