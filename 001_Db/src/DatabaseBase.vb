@@ -110,9 +110,10 @@ Friend MustInherit Class DatabaseDriver
 
     Protected Overridable Sub Dispose(disposing As Boolean)
 
-        ' Only the first call changes state; later calls do nothing.
+        ' Only the first call changes state and releases the connection; later calls do nothing.
         If _disposed = False Then
             _disposed = True
+            If disposing Then GetConnection()?.Dispose()
         End If
     End Sub
 

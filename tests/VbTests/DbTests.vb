@@ -96,6 +96,22 @@ Public Class DbTests
         Assert.Empty(ReadNames("SELECT name FROM t"))
     End Sub
 
+    ' Each close hands its connection back to the pool, where the next open takes it again: the
+    ' server holds one connection for the schema, not one for each open.
+    <Fact>
+    Public Sub MySql_CloseReleasesTheConnection()
+        For i As Integer = 1 To 3
+            Assert.True(OpenSchema(), "_DB_Open failed: " & mDb._DB_Err?.Message)
+            mDb._DB_Close()
+        Next
+        Using conn As New MySqlConnection(AdminConnectionString())
+            conn.Open()
+            Using cmd As New MySqlCommand("SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE DB = '" & mSchema & "'", conn)
+                Assert.Equal(1L, Convert.ToInt64(cmd.ExecuteScalar()))
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub MySql_WrongPasswordFailsWithServerError()
         mDb._DB_Connection = MySqlConnectionSettings("wrong-" & Guid.NewGuid().ToString("N"))
