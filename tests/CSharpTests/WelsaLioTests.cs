@@ -124,6 +124,21 @@ namespace WelsaLio.Tests
             }
         }
 
+        // "é" is two bytes in UTF-8; its first byte arrives in one write, its second in the next.
+        [Xunit.Fact]
+        public async Task PipeReadToStringBuilderDecodesACharacterSplitBetweenTwoWrites()
+        {
+            var pipe = new System.IO.Pipelines.Pipe();
+            var text = new System.Text.StringBuilder();
+            await pipe.Writer.WriteAsync(new byte[] { 0x61, 0xC3 });
+
+            Task read = Extensions.PipeReaderExtensions.ReadToAsync(pipe.Reader, text, 3);
+            await pipe.Writer.WriteAsync(new byte[] { 0xA9 });
+            await read.WaitAsync(TimeSpan.FromSeconds(10));
+
+            Xunit.Assert.Equal("a\u00e9", text.ToString());
+        }
+
         [Xunit.Fact]
         public void ModFileMoveOntoItselfKeepsTheFileAndExtensionSkipsDotsInFolders()
         {

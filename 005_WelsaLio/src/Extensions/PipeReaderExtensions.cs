@@ -18,13 +18,16 @@ namespace WelsaLio.Extensions
 
         /// <summary>
         /// Decodes each chunk as it arrives instead of buffering the full payload. A multi-byte
-        /// character split across two chunks is decoded separately on each side.
+        /// character cut off at the end of a chunk is left in the pipe and decoded with the next one.
         /// </summary>
         private static readonly ReadToCallbackDelegate<StringBuilder> ReadToStringBuilderCallback = (data, builder) =>
         {
             // The idea behind this method is to be able to decode data at real time as we read from stream
-            data.DecodeTo(builder);
-            return data.Length;
+            int complete = data.Length;
+            if (Rune.DecodeLastFromUtf8(data, out _, out int tail) == OperationStatus.NeedMoreData)
+                complete -= tail;
+            data[..complete].DecodeTo(builder);
+            return complete;
         };
 
         /// <summary>
@@ -130,8 +133,9 @@ namespace WelsaLio.Extensions
                 int toRead = PerformRead(result, maxCount - readed, args, callback);
                 readed += toRead;
                 // Marks only the bytes the callback consumed, so any extra buffered data stays for
-                // the next reader. Cancellation and end of the pipe are not checked in this loop.
-                reader.AdvanceTo(result.Buffer.GetPosition(toRead));
+                // the next reader. When it consumed none, the next read waits for more data.
+                // Cancellation and end of the pipe are not checked in this loop.
+                reader.AdvanceTo(result.Buffer.GetPosition(toRead), toRead == 0 ? result.Buffer.End : result.Buffer.GetPosition(toRead));
 
                 if (readed >= maxCount)
                     break;
