@@ -363,13 +363,13 @@ Public Class CDriverSqlite
             .Transaction = Nothing
             .Connection = Nothing
             ' Forward slashes in the path become the platform's separator. ExtendedProperties is
-            ' appended after a comma, and Extra is appended with no separator.
+            ' appended after the closing semicolon, and Extra is appended with no separator.
             .ConnectionString = String.Format(
                 "URI=file:{0};version=3;UseUTF16Encoding=True;",
                 oValue.Server.Replace("/", IO.Path.DirectorySeparatorChar)
             )
             If (Not String.IsNullOrEmpty(oValue.ExtendedProperties)) Then
-                .ConnectionString &= ("," & oValue.ExtendedProperties)
+                .ConnectionString &= oValue.ExtendedProperties
             End If
             If (Not String.IsNullOrEmpty(oValue.Extra)) Then
                 .ConnectionString &= oValue.Extra

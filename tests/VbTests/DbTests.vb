@@ -142,6 +142,21 @@ Public Class DbTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub SQLite_ExtendedPropertiesReachTheConnection()
+        Dim folder As String = Directory.CreateTempSubdirectory("zelos_dbtest_").FullName
+        Try
+            mDb._DB_Connection = New S_Connection With {.Type = EnumType.SQLite, .Server = Path.Combine(folder, "test.db"), .ExtendedProperties = "Foreign Keys=True"}
+            Assert.True(mDb._DB_Open(String.Empty), "_DB_Open failed: " & mDb._DB_Err?.Message)
+
+            Dim handle As Integer = mDb._TBL_Open("PRAGMA foreign_keys")
+            Assert.Equal(1L, Convert.ToInt64(mDb._TBL_DataRow(handle)(0)(0)))
+            mDb._DB_Close()
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
     ' The columns are matched by name, whatever their order and spacing in the CREATE statement,
     ' and more than one is dropped at once.
     <Fact>
