@@ -39,7 +39,7 @@ Partial Public Class CZelos
         Dim subCategoryDescription As String
         Dim materialsHandle As Integer = -1
         ' This starts as an empty array, not Nothing, so Array.Find below simply returns
-        ' Nothing when no material table was read, as with any media manager but Philo.
+        ' Nothing when no material table was read, as without a media manager.
         Dim materialRows() As DataRow = New DataRow(-1) {}
         Dim groupLabel As String = String.Empty
         Dim groupKey As String = String.Empty
@@ -58,10 +58,10 @@ Partial Public Class CZelos
         groupKey = String.Empty
         sql = String.Empty
 
-        ' Only Philo builds the materials and scheduler queries. For the other values sql
-        ' stays empty.
+        ' Philo and the external manager build the materials and scheduler queries. Without a
+        ' media manager sql stays empty.
         Select Case export.FromMediaMgr
-            Case modEnum.EnumFromMediaManager.Philo
+            Case modEnum.EnumFromMediaManager.Philo, modEnum.EnumFromMediaManager.ExternalManager
                 sql = StringTable.GetString(2006592522) & _Table.Materials
                 sql &= StringTable.GetString(2006627808)
                 materialsHandle = _OpenTable(sql, String.Empty, String.Empty, True, String.Empty)
@@ -98,7 +98,6 @@ Partial Public Class CZelos
                     sql &= StringTable.GetString(2006628276)
                 End If
             Case modEnum.EnumFromMediaManager.None
-            Case modEnum.EnumFromMediaManager.ExternalManager
         End Select
 
         schedulerHandle = _OpenTable(sql, String.Empty, String.Empty, True, String.Empty)
