@@ -1395,11 +1395,12 @@ Partial Public Class CZelos
 
                                                             End If
 
+                                                            ' Times 1000000000 marks the time used. It keeps its ID, so the
+                                                            ' Distance check still finds the placed spot's position.
                                                             For nTimesIndex = 0 To lTimes.Count - 1
                                                                 If lTimes(nTimesIndex).ID = oTimeEntry.Classification.Time Then
                                                                     Dim oUsedTime As modStructure.S_Times = lTimes(nTimesIndex)
                                                                     oUsedTime.Times = CStr(1000000000)
-                                                                    oUsedTime.ID = -1
                                                                     lTimes(nTimesIndex) = oUsedTime
                                                                     Exit For
                                                                 End If
