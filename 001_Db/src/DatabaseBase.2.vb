@@ -84,6 +84,7 @@ Partial Friend MustInherit Class DatabaseBase
 	Public Sub _DB_Close() Implements IDatabaseDefinition._DB_Close
 
 		ReleaseSession(_session)
+		_session = Nothing
 
 	End Sub  '  _DB_Close
 

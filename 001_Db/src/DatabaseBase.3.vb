@@ -7,15 +7,15 @@ Partial Friend MustInherit Class DatabaseBase : Implements IDatabaseDefinition
 	''' <summary>構造訪問 Access 數據庫的實現。</summary>
 	Friend Sub New(provider As IDbProvider)
 
-		' The session is created once per instance and kept for its whole life; every member reads
-		' it through GetSession.
+		' The session is created once per instance and kept until _DB_Close; every member reads it
+		' through GetSession.
 		_session = New MySqlTaskConnection(provider, Logger)
 
 	End Sub
 
 
 	''' <summary>數據庫會話。</summary>
-	Private ReadOnly _session As DatabaseSession
+	Private _session As DatabaseSession
 
 
 	''' <summary>表格通過 ADO.NET 獲取數據開始的事件通知。</summary>

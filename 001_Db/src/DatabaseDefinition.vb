@@ -162,6 +162,7 @@ Friend MustInherit Class DatabaseDefinition
     Public Sub _DB_Close() Implements _
         IDatabaseDefinition._DB_Close
         Me._CloseConnections(Me._ConnectionManager)
+        Me._ConnectionManager = Nothing
     End Sub
 
     Public Function _DB_CommandExecute(ByVal CommandText As String,
@@ -214,8 +215,8 @@ Friend MustInherit Class DatabaseDefinition
     End Function
 
     Public Function _DB_IsOpen() As Boolean Implements IDatabaseDefinition._DB_IsOpen
-        ' The manager is assigned once in the constructor, so this checks that it exists, not the
-        ' live state of the connection.
+        ' The manager is assigned in the constructor and cleared by _DB_Close, so this checks that
+        ' it exists, not the live state of the connection.
         Return Me.GetDriver() IsNot Nothing
     End Function
 
@@ -364,7 +365,7 @@ Friend MustInherit Class DatabaseDefinition
 
 #Region " Private fields "
     ' Database
-    Private ReadOnly _ConnectionManager As DatabaseDriver
+    Private _ConnectionManager As DatabaseDriver
 
     ''' <summary>
     ''' The list position is the table index, and entries may be Nothing for indexes that were never
