@@ -38,8 +38,6 @@ internal sealed class FileLogBuffer
     {
         List<LogEntry> logItems = null;
         string baseDir = _configuration.BaseDir;
-        if (string.IsNullOrWhiteSpace(baseDir))
-            return;
         lock (_syncLogItems)
         {
             if (_logItems.Count == 0)
@@ -49,6 +47,10 @@ internal sealed class FileLogBuffer
             // the lock. The new list is presized to the previous batch count.
             _logItems = new List<LogEntry>(_logItems.Count);
         }
+        // Without a base directory the batch is dropped after the swap, so the next entry
+        // schedules a flush again.
+        if (string.IsNullOrWhiteSpace(baseDir))
+            return;
         Span<LogEntry> logItemsAsSpan = logItems.AsSpan();
         var writerManager = default(FileLoggerWriterManager);
         try
