@@ -51,8 +51,8 @@ Public Class DbTests
         Return mDb._DB_Open(mSchema)
     End Function
 
-    Private Function OpenSQLite(folder As String) As Boolean
-        mDb._DB_Connection = New S_Connection With {.Type = EnumType.SQLite, .Server = Path.Combine(folder, "test.db")}
+    Private Function OpenSQLite(folder As String, Optional extendedProperties As String = Nothing) As Boolean
+        mDb._DB_Connection = New S_Connection With {.Type = EnumType.SQLite, .Server = Path.Combine(folder, "test.db"), .ExtendedProperties = extendedProperties}
         Return mDb._DB_Open(String.Empty)
     End Function
 
@@ -146,8 +146,7 @@ Public Class DbTests
     Public Sub SQLite_ExtendedPropertiesReachTheConnection()
         Dim folder As String = Directory.CreateTempSubdirectory("zelos_dbtest_").FullName
         Try
-            mDb._DB_Connection = New S_Connection With {.Type = EnumType.SQLite, .Server = Path.Combine(folder, "test.db"), .ExtendedProperties = "Foreign Keys=True"}
-            Assert.True(mDb._DB_Open(String.Empty), "_DB_Open failed: " & mDb._DB_Err?.Message)
+            Assert.True(OpenSQLite(folder, "Foreign Keys=True"), "_DB_Open failed: " & mDb._DB_Err?.Message)
 
             Dim handle As Integer = mDb._TBL_Open("PRAGMA foreign_keys")
             Assert.Equal(1L, Convert.ToInt64(mDb._TBL_DataRow(handle)(0)(0)))
